@@ -39,16 +39,30 @@ Namespace Build
             Return sb.ToString()
         End Function
 
+        ''' <summary>
+        ''' The whole body: the fields of getVoiceRequestData, the local audio file as one file
+        ''' part named "audio", and the closing boundary.
+        ''' </summary>
         Public Overrides Sub writeVoiceRequest(ByVal msgsList As List(Of Compose.VoiceComposer), ByVal os As IO.Stream)
+            writeDataRequestData(getVoiceRequestData(msgsList), os)
+            Dim vmc As VoiceComposer = msgsList(0)
+            If vmc.isLocalAudio() Then
+                Dim file As String = vmc.getOfflineVoice()
+                writeDataRequestData(String.Format("--{0}{1}Content-Disposition: form-data; name=""audio""; filename=""{2}""{1}Content-Type: application/octet-stream{1}{1}", _boundary, vbCrLf, Path.GetFileName(file)), os)
+                Dim bytes() As Byte = IO.File.ReadAllBytes(file)
+                os.Write(bytes, 0, bytes.Length)
+                writeDataRequestData(vbCrLf, os)
+            End If
+            writeDataRequestData(String.Format("--{0}--{1}", _boundary, vbCrLf), os)
         End Sub
 
         ''' <summary>
         ''' Values are appended as-is, without escaping.
         ''' </summary>
         Protected Overrides Sub appendKeyValueData(ByVal sb As StringBuilder, ByVal key As String, ByVal value As String)
-            sb.Append(String.Format("{0}\n", _boundary))
-            sb.Append(String.Format("Content-Disposition: form-data; name={0}\n\n", key))
-            sb.Append(String.Format("{0}", value))
+            sb.Append(String.Format("--{0}{1}", _boundary, vbCrLf))
+            sb.Append(String.Format("Content-Disposition: form-data; name=""{0}""{1}{1}", key, vbCrLf))
+            sb.Append(String.Format("{0}{1}", value, vbCrLf))
         End Sub
 
     End Class

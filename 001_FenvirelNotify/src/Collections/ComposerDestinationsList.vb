@@ -23,11 +23,6 @@ Public Class ComposerDestinationsList
             Throw New Exception("Invalid object reference for composer destinations list.")
         End If
 
-        ' A view over an empty list cannot be created.
-        If (destsList.Count = 0) Then
-            Throw New Exception("There are no items for creating composer destinations list.")
-        End If
-
         _destsList = destsList
     End Sub
 

@@ -432,7 +432,7 @@ Namespace Compose
             'Pass in the raw data from which we will be reading the
             'list of destination objects in the collection
             '
-            Dim reader As New MessageDestinationsReader()
+            Dim reader As New Build.Reader.MessageDestinationsReader()
             reader.setData(data)
             Dim destCount As Integer = 0
 
@@ -550,12 +550,13 @@ Namespace Compose
             '
             If cs.isScheduled() Then
                 Dim mode As DestinationMode = DestinationMode.DM_DELETE
-                ncs = createComposerDestination(Nothing, messageId, mode, Nothing, True)
+                ncs = createComposerDestination(cs.getPhoneNumber(), messageId, mode, Nothing, True)
             End If
 
+            Dim countryCode As String = getDestinationCountryCode(cs.getPhoneNumber())
             removeDestination(cs)
             If ncs IsNot Nothing Then
-                addDestination(ncs)
+                addDestination(ncs, countryCode)
             End If
 
             Return True

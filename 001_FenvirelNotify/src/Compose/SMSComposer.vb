@@ -1555,7 +1555,7 @@ Namespace Compose
         ''' <remarks>The specified destination must exist in the list of 
         ''' destinations pending save otherwise an exception is raised.</remarks>
         <ComVisible(False)>
-        Public Function getDestinationWriteMode(
+        Public Overloads Function getDestinationWriteMode(
                             ByVal phoneNumber As String,
                             ByVal values() As String) As DestinationMode Implements ISMSComposer.getDestinationWriteMode
             ' Write modes are looked up per value set, so only personalised messages can be asked.
@@ -1665,12 +1665,13 @@ Namespace Compose
         <ComVisible(True)>
         Public Sub setMessageTypeEx(ByVal type) Implements ISMSComposer.setMessageTypeEx
             If (type Is Nothing) Then Throw New Exception("Invalid reference to message type.")
-            ' Enum values and integers go through the enum overload. Any string goes to the name
-            ' overload, and every other type is refused.
-            If ([Enum].IsDefined(GetType(TextMessageType), type)) Then
-                setMessageType(DirectCast(type, TextMessageType))
-            ElseIf (TypeOf type Is String) Then
+            ' Any string goes to the name overload (tested first, because IsDefined also accepts
+            ' member names). Enum values and integers go through the enum overload, and every other
+            ' type is refused.
+            If (TypeOf type Is String) Then
                 setMessageType(DirectCast(type, String))
+            ElseIf ([Enum].IsDefined(GetType(TextMessageType), type)) Then
+                setMessageType(DirectCast(type, TextMessageType))
             Else
                 Throw New Exception("Unknown message type object.")
             End If

@@ -13,6 +13,7 @@ Namespace Compose
         Implements IUSSDComposer
 
         Public Sub New()
+            _category = Fenvirel.Notify.Enums.MessageCategory.MC_USSD
         End Sub
     End Class
 End Namespace

@@ -30,7 +30,7 @@ Namespace Request
                 Dim model As AuthModel = getAuthModel()
                 ap = New AuthProfile()
                 ap.setAuthModel(model)
-                If model = AuthModel.AUTH_LOGIN_PASSWORD Then
+                If model = AuthModel.PORTAL_PASS Then
                     ap.setAuthLogin(getAuthLogin())
                     ap.setAuthPassword(getAuthPassword())
                 ElseIf model = AuthModel.API_KEY Then
@@ -60,7 +60,7 @@ Namespace Request
             ' Built after the base submit so the profile reflects the credentials used for this
             ' call.
             Dim ap As AuthProfile = initAuthProfile()
-            Return AuthResponse.create(result, ap)
+            Return AuthResponse.create(New Object() {result, ap})
         End Function
     End Class
 End Namespace

@@ -337,7 +337,7 @@ Namespace Request
 
             ' Progress and completion events raised during this call reach the handlers attached
             ' above.
-            Dim result As APIResponse = MyBase.submit()
+            Dim result As APIResponse = Me.submit()
 
             ' Handlers are detached after the call so that repeated submits do not stack duplicate
             ' handlers.

@@ -55,6 +55,8 @@ Namespace Request
             setRequestResource(resource)
             ' Uses the same base resource as SMSRequest, but sends the body as compressed XML.
             setRequestContentType(DataContentType.DCT_GZBIN_XML)
+            initHttpRequest()
+            writeRequestStreamData(createDataWriter().getSMSRequestData(_messages))
             Return MessageResponse.create(MyBase.submit())
         End Function
     End Class

@@ -258,7 +258,7 @@ Public MustInherit Class NotifyRequest
     ''' <summary>
     ''' Get the authentication model for the request
     ''' </summary>
-    ''' <returns>Request authentication model (AuthModel.PLAIN_AUTH or AuthModel.API_KEY)</returns>
+    ''' <returns>Request authentication model (AuthModel.PORTAL_PASS or AuthModel.API_KEY)</returns>
     <ComVisible(True)> _
     Protected Function getAuthModel() As String
         Return _authModel
@@ -267,7 +267,7 @@ Public MustInherit Class NotifyRequest
     ''' <summary>
     ''' Set the authentication model for the request
     ''' </summary>
-    ''' <param name="model">Request authentication model (AuthModel.PLAIN_AUTH or AuthModel.API_KEY)</param>
+    ''' <param name="model">Request authentication model (AuthModel.PORTAL_PASS or AuthModel.API_KEY)</param>
     <ComVisible(True)> _
     Public Sub setAuthModel(ByVal model As AuthModel)
         _authModel = model
@@ -679,7 +679,7 @@ Public MustInherit Class NotifyRequest
         Dim authData As String
 
         Select Case _authModel
-            Case AuthModel.PLAIN_AUTH
+            Case AuthModel.PORTAL_PASS
                 ' The header value is "factor <base64>" for plain auth or "key <apikey>" for API
                 ' key auth.
                 authData = String.Format("{0} {1}", "factor", generateAuthFactor())
@@ -783,8 +783,21 @@ Public MustInherit Class NotifyRequest
     ''' <param name="requestData">Request data as string value</param>
     Protected Friend Sub writeRequestStreamData(ByVal requestData As String)
 
+        ' A body sent under a gzbin label is the base64 of its gzip, as gzbin responses are.
+        If _contentType = DataContentType.DCT_GZBIN_XML OrElse _contentType = DataContentType.DCT_GZBIN_WWW_URL_ENCODED Then
+            requestData = Convert.ToBase64String(MessageUtil.gzCompress(requestData))
+        End If
+
         ' First we create our data as a byte array
         Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(requestData)
+        writeRequestStreamData(data)
+    End Sub
+
+    ''' <summary>
+    ''' Write request data bytes to http request stream
+    ''' </summary>
+    ''' <param name="data">Request data bytes</param>
+    Protected Friend Sub writeRequestStreamData(ByVal data() As Byte)
 
         ' next, we set the ContentLength of the request
         ' based on the length of the data variable
@@ -815,7 +828,7 @@ Public MustInherit Class NotifyRequest
         ' getAuthData.
         Select Case _authModel
             ' Validate plain authentication params
-            Case AuthModel.PLAIN_AUTH
+            Case AuthModel.PORTAL_PASS
                 ' Plain auth needs both a login and a password, and an empty API key is allowed in
                 ' that case.
                 If String.IsNullOrEmpty(_authLogin) OrElse String.IsNullOrEmpty(_authPassword) Then

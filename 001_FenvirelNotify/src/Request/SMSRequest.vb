@@ -107,7 +107,7 @@ Namespace Request
         ''' Returns the number of valid variables in current message composer.
         ''' </summary>
         ''' <returns>Returns message variable count</returns>
-        <ComVisible(True)> Public Function getMessageVariablesCount() As Integer
+        <ComVisible(True)> Public Function getMessageVariablesCount() As Integer Implements ISMSComposer.getMessageVariablesCount
             ' Instance members assert the composer before casting it. The cast assumes an
             ' SMSComposer, which both constructors and the submitComposer overloads supply.
             assertComposer()
@@ -123,7 +123,7 @@ Namespace Request
         ''' Set to null if not message data needs to be set for composer.</param>
         ''' <returns>Returns message variable count</returns>
         <ComVisible(True)> Public Function getMessageVariablesCountEx( _
-                ByVal message As String) As Integer
+                ByVal message As String) As Integer Implements ISMSComposer.getMessageVariablesCountEx
 
             assertComposer()
 
@@ -157,7 +157,7 @@ Namespace Request
         ''' </remarks>
         Public Function getMessageVariablesEx( _
                 Optional ByVal trim As Boolean = True, _
-                Optional ByVal msg As String = Nothing) As String()
+                Optional ByVal msg As String = Nothing) As String() Implements ISMSComposer.getMessageVariablesEx
 
             assertComposer()
 
@@ -178,13 +178,13 @@ Namespace Request
         ''' for messages of type ' WAP_PUSH '. If there are no variables in 
         ''' message, returns a cached empty array. 
         ''' </remarks>
-        <ComVisible(False)> Public Function getMessageVariables(ByVal trim As Boolean) As String()
+        <ComVisible(False)> Public Function getMessageVariables(ByVal trim As Boolean) As String() Implements ISMSComposer.getMessageVariables
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getMessageVariables(trim)
         End Function
 
-        <ComVisible(False)> Public Function getMessageVariables() As String()
+        <ComVisible(False)> Public Function getMessageVariables() As String() Implements ISMSComposer.getMessageVariables
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getMessageVariables()
@@ -232,7 +232,7 @@ Namespace Request
         '''     individual destination could be lesser than the value returned 
         '''     for personalised destinations.
         ''' </remarks>
-        Public Function getMessageCount() As Integer
+        Public Function getMessageCount() As Integer Implements ISMSComposer.getMessageCount
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getMessageCount()
@@ -254,7 +254,7 @@ Namespace Request
         ''' </remarks>
         <ComVisible(True)> Public Function getMessageCountEx( _
                 ByVal message As String, ByVal type As TextMessageType) _
-                As Integer
+                As Integer Implements ISMSComposer.getMessageCountEx
 
             assertComposer()
 
@@ -282,7 +282,7 @@ Namespace Request
             Return SMSComposer.getMessageCount(msg, type)
         End Function
 
-        <ComVisible(True)> Public Function getRegisteredSenderIds() As String()
+        <ComVisible(True)> Public Function getRegisteredSenderIds() As String() Implements ISMSComposer.getRegisteredSenderIds
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getRegisteredSenderIds()
@@ -311,13 +311,13 @@ Namespace Request
 
         ''' <returns>Returns the message type to be transmitted to Notify server
         ''' for set message type ID.</returns>
-        <ComVisible(True)> Public Function getMessageType() As TextMessageType
+        <ComVisible(True)> Public Function getMessageType() As TextMessageType Implements ISMSComposer.getMessageType
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getMessageType()
         End Function
 
-        <ComVisible(True)> Public Function getDefaultMessageType() As TextMessageType
+        <ComVisible(True)> Public Function getDefaultMessageType() As TextMessageType Implements ISMSComposer.getDefaultMessageType
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getDefaultMessageType()
@@ -663,7 +663,7 @@ Namespace Request
         ''' Use this method with care</remarks>
         <ComVisible(False)> Public Overloads Function addDestination(ByVal phoneNumber As String, _
                                                                       ByVal throwEx As Boolean, _
-                                                                      ByVal values() As String) As NumberAddInfo
+                                                                      ByVal values() As String) As NumberAddInfo Implements ISMSComposer.addDestination
             assertComposer()
             Return DirectCast(_composer, SMSComposer).addDestination(phoneNumber, throwEx, values)
         End Function
@@ -671,7 +671,7 @@ Namespace Request
         <ComVisible(False)> Public Overloads Function addDestination(ByVal phoneNumber As String, _
                                                                       ByVal throwEx As Boolean, _
                                                                       ByVal values() As String, _
-                                                                      ByVal messageId As String) As NumberAddInfo
+                                                                      ByVal messageId As String) As NumberAddInfo Implements ISMSComposer.addDestination
             assertComposer()
             Return DirectCast(_composer, SMSComposer).addDestination(phoneNumber, throwEx, values, messageId)
         End Function
@@ -681,14 +681,14 @@ Namespace Request
         ''' added to serve in personalised message contacts
         ''' </remarks>
         <ComVisible(False)> Public Overloads Function addDestination(ByVal phoneNumber As String, _
-                                                                      ByVal values() As String) As NumberAddInfo
+                                                                      ByVal values() As String) As NumberAddInfo Implements ISMSComposer.addDestination
             assertComposer()
             Return DirectCast(_composer, SMSComposer).addDestination(phoneNumber, values)
         End Function
 
         <ComVisible(False)> Public Overloads Function addDestination(ByVal phoneNumber As String, _
                                                                       ByVal values() As String, _
-                                                                      ByVal messageId As String) As NumberAddInfo
+                                                                      ByVal messageId As String) As NumberAddInfo Implements ISMSComposer.addDestination
             assertComposer()
             Return DirectCast(_composer, SMSComposer).addDestination(phoneNumber, values, messageId)
         End Function
@@ -700,7 +700,7 @@ Namespace Request
         ''' </remarks>
         <ComVisible(False)> Public Function addPersonalisedDestination( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As NumberAddInfo
+                ByVal values() As String) As NumberAddInfo Implements ISMSComposer.addPersonalisedDestination
 
             assertComposer()
 
@@ -709,7 +709,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function addPersonalisedDestination( _
                 ByVal phoneNumber As String, ByVal values() As String, _
-                ByVal messageId As String) As NumberAddInfo
+                ByVal messageId As String) As NumberAddInfo Implements ISMSComposer.addPersonalisedDestination
 
             assertComposer()
 
@@ -719,7 +719,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function addPersonalisedDestination( _
                 ByVal phoneNumber As String, ByVal throwEx As Boolean, _
-                ByVal values() As String) As NumberAddInfo
+                ByVal values() As String) As NumberAddInfo Implements ISMSComposer.addPersonalisedDestination
 
             assertComposer()
 
@@ -729,7 +729,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function addPersonalisedDestination( _
                 ByVal phoneNumber As String, ByVal throwEx As Boolean, _
-                ByVal values() As String, ByVal messageId As String) As NumberAddInfo
+                ByVal values() As String, ByVal messageId As String) As NumberAddInfo Implements ISMSComposer.addPersonalisedDestination
 
             assertComposer()
 
@@ -746,7 +746,7 @@ Namespace Request
                 ByVal phoneNumber As String, _
                 Optional ByVal throwEx As Boolean = True, _
                 Optional ByVal values As Object = Nothing, _
-                Optional ByVal messageId As String = Nothing) As NumberAddInfo
+                Optional ByVal messageId As String = Nothing) As NumberAddInfo Implements ISMSComposer.addPersonalisedDestinationEx
 
             assertComposer()
 
@@ -758,7 +758,7 @@ Namespace Request
 
         <ComVisible(True)> Public Function removePersonalisedValues( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As Boolean
+                ByVal values() As String) As Boolean Implements ISMSComposer.removePersonalisedValues
 
             assertComposer()
 
@@ -771,7 +771,7 @@ Namespace Request
         ''' </summary>
         <ComVisible(True)> Public Shadows Function removePersonalisedDestination( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As Boolean
+                ByVal values() As String) As Boolean Implements ISMSComposer.removePersonalisedDestination
 
             assertComposer()
 
@@ -780,7 +780,7 @@ Namespace Request
 
         <ComVisible(False)> Public Overloads Function removeDestination( _
                 ByVal phoneNumber As String, ByVal values() As String) _
-                As Boolean
+                As Boolean Implements ISMSComposer.removeDestination
 
             assertComposer()
 
@@ -790,7 +790,7 @@ Namespace Request
 
         <ComVisible(True)> Public Function personalisedValuesExists( _
                 ByVal phoneNumber As String, ByVal values() As String) _
-                As Boolean
+                As Boolean Implements ISMSComposer.personalisedValuesExists
 
             assertComposer()
 
@@ -802,7 +802,7 @@ Namespace Request
         ''' </summary>
         ''' <returns>Return a reference to url set for wap push message 
         ''' instance</returns>
-        Public Function getWapURL() As String
+        Public Function getWapURL() As String Implements ISMSComposer.getWapURL
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getWapURL()
@@ -812,7 +812,7 @@ Namespace Request
         ''' Returns whether the message to be sent is a static or personalised message
         ''' </summary>
         ''' <returns>Returns true if message is personalised else false</returns>
-        Public Function isPersonalised() As Boolean
+        Public Function isPersonalised() As Boolean Implements ISMSComposer.isPersonalised
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).isPersonalised()
@@ -832,21 +832,21 @@ Namespace Request
         ''' </summary>
         ''' <param name="message">Text message to send to destinations</param>
         <ComVisible(False)> Public Overloads Sub setMessage( _
-                ByVal message As String, ByVal isPsnd As Boolean)
+                ByVal message As String, ByVal isPsnd As Boolean) Implements ISMSComposer.setMessage
 
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setMessage(message, isPsnd)
         End Sub
 
-        <ComVisible(True)> Public Sub setMessageEx(ByVal msg As String, Optional ByVal psnd As Object = Nothing)
+        <ComVisible(True)> Public Sub setMessageEx(ByVal msg As String, Optional ByVal psnd As Object = Nothing) Implements ISMSComposer.setMessageEx
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setMessageEx(msg, psnd)
         End Sub
 
         ''' <returns>Returns the message id for set destination</returns>
-        Public Function getMessageId( _
+        Public Overloads Function getMessageId( _
                 ByVal phoneNumber As String) As String
 
             assertComposer()
@@ -855,8 +855,8 @@ Namespace Request
         End Function
 
         <ComVisible(False)>
-        Public Function getDestinationWriteMode(ByVal phoneNumber As String, _
-                                                ByVal values() As String) As DestinationMode
+        Public Overloads Function getDestinationWriteMode(ByVal phoneNumber As String, _
+                                                ByVal values() As String) As DestinationMode Implements ISMSComposer.getDestinationWriteMode
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getDestinationWriteMode(phoneNumber, values)
@@ -864,16 +864,16 @@ Namespace Request
 
         <ComVisible(True)> Public Function getPersonalisedDestinationWriteMode( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As DestinationMode
+                ByVal values() As String) As DestinationMode Implements ISMSComposer.getPersonalisedDestinationWriteMode
 
             assertComposer()
 
             Return DirectCast(_composer, SMSComposer).getPersonalisedDestinationWriteMode(phoneNumber, values)
         End Function
 
-        Public Function getMessageId( _
+        Public Overloads Function getMessageId( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As String
+                ByVal values() As String) As String Implements ISMSComposer.getMessageId
 
             assertComposer()
 
@@ -882,7 +882,7 @@ Namespace Request
 
         <ComVisible(True)> Public Function getPersonalisedDestinationMessageId( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As String
+                ByVal values() As String) As String Implements ISMSComposer.getPersonalisedDestinationMessageId
 
             assertComposer()
 
@@ -897,13 +897,13 @@ Namespace Request
         ''' meaning of an application message text or message. This property is
         ''' included only as a conveniece for identifying different classes of
         ''' messages an application may send at the Notify server side</remarks>
-        <ComVisible(True)> Public Sub setMessageCategory(ByVal category As Enums.MessageCategory)
+        <ComVisible(True)> Public Sub setMessageCategory(ByVal category As Enums.MessageCategory) Implements ISMSComposer.setMessageCategory
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setMessageCategory(category)
         End Sub
 
-        <ComVisible(False)> Public Overloads Sub setMessageType(ByVal type As Enums.TextMessageType)
+        <ComVisible(False)> Public Overloads Sub setMessageType(ByVal type As Enums.TextMessageType) Implements ISMSComposer.setMessageType
             assertComposer()
 
             [Enum].IsDefined(GetType(Enums.TextMessageType), type)
@@ -915,26 +915,26 @@ Namespace Request
         ''' include 'TEXT', 'FLASH', and 'WAP_PUSH'. If value passed is invalid 
         ''' the default message type respective to current user role is set. 
         ''' Invariably, the value ' Message.MSGTYPE_TEXT ' is used as default</param>
-        <ComVisible(False)> Public Overloads Sub setMessageType(ByVal type As String)
+        <ComVisible(False)> Public Overloads Sub setMessageType(ByVal type As String) Implements ISMSComposer.setMessageType
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setMessageType(type)
         End Sub
 
-        <ComVisible(True)> Public Sub setMessageTypeEx(ByVal type As Object)
+        <ComVisible(True)> Public Sub setMessageTypeEx(ByVal type As Object) Implements ISMSComposer.setMessageTypeEx
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setMessageTypeEx(type)
         End Sub
 
-        <ComVisible(True)> Public Sub setWapURL(ByVal url As String)
+        <ComVisible(True)> Public Sub setWapURL(ByVal url As String) Implements ISMSComposer.setWapURL
             assertComposer()
 
             DirectCast(_composer, SMSComposer).setWapURL(url)
         End Sub
 
         <ComVisible(False)> Public Function getPersonalisedMessagePreview( _
-                ByVal phoneNumber As String) As String()
+                ByVal phoneNumber As String) As String() Implements ISMSComposer.getPersonalisedMessagePreview
 
             assertComposer()
 
@@ -943,7 +943,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function getPersonalisedMessagePreview( _
                 ByVal phoneNumber As String, _
-                ByVal values() As String) As String
+                ByVal values() As String) As String Implements ISMSComposer.getPersonalisedMessagePreview
 
             assertComposer()
 
@@ -952,7 +952,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function getPersonalisedMessagePreview( _
                 ByVal phoneNumber As String, _
-                ByVal pv As Store.PersonalisedValues) As String
+                ByVal pv As Store.PersonalisedValues) As String Implements ISMSComposer.getPersonalisedMessagePreview
 
             assertComposer()
 
@@ -961,7 +961,7 @@ Namespace Request
 
         <ComVisible(False)> Public Function getPersonalisedMessagePreviewEx( _
                 ByVal phoneNumber As String, Optional ByVal values As Object = Nothing) _
-                As Collections.PersonalisedMessagesList
+                As Collections.PersonalisedMessagesList Implements ISMSComposer.getPersonalisedMessagePreviewEx
 
             assertComposer()
 
@@ -969,7 +969,7 @@ Namespace Request
         End Function
 
         <ComVisible(True)> Public Function getPersonalisedValues( _
-                ByVal phoneNumber As String) As Collections.PersonalisedValuesList
+                ByVal phoneNumber As String) As Collections.PersonalisedValuesList Implements ISMSComposer.getPersonalisedValues
 
             assertComposer()
 
@@ -977,7 +977,7 @@ Namespace Request
         End Function
 
         <ComVisible(True)> Public Function getPersonalisedValuesById( _
-                ByVal messageId As String) As String()
+                ByVal messageId As String) As String() Implements ISMSComposer.getPersonalisedValuesById
 
             assertComposer()
 
@@ -989,7 +989,7 @@ Namespace Request
         ''' This is so as to satisfy dependencies on the Notify server.
         ''' </remarks>
         <ComVisible(True)> Public Function updatePersonalisedValuesById(ByVal messageId As String, _
-                ByVal newValues() As String) As Boolean
+                ByVal newValues() As String) As Boolean Implements ISMSComposer.updatePersonalisedValuesById
 
             assertComposer()
 
@@ -997,7 +997,7 @@ Namespace Request
         End Function
 
         <ComVisible(False)> Public Overloads Function updatePersonalisedValues(ByVal phonenum As String, _
-                ByVal newValues() As String) As Boolean
+                ByVal newValues() As String) As Boolean Implements ISMSComposer.updatePersonalisedValues
 
             assertComposer()
 
@@ -1005,7 +1005,7 @@ Namespace Request
         End Function
 
         <ComVisible(False)> Public Overloads Function updatePersonalisedValues(ByVal phoneNumber As String, _
-                ByVal values() As String, ByVal messageId As String) As Boolean
+                ByVal values() As String, ByVal messageId As String) As Boolean Implements ISMSComposer.updatePersonalisedValues
 
             assertComposer()
 
@@ -1018,7 +1018,7 @@ Namespace Request
         ''' </remarks>
         <ComVisible(False)> Public Overloads Function updatePersonalisedValues(ByVal phonenum As String, _
                 ByVal newValues() As String, _
-                ByVal prevValues() As String) As Boolean
+                ByVal prevValues() As String) As Boolean Implements ISMSComposer.updatePersonalisedValues
 
             assertComposer()
 
@@ -1035,7 +1035,7 @@ Namespace Request
         ''' </remarks>
         <ComVisible(True)> Public Function updatePersonalisedValuesEx(ByVal phonenum As String, _
                 ByVal newValues() As String, _
-                Optional ByVal prevValues As Object = Nothing) As Boolean
+                Optional ByVal prevValues As Object = Nothing) As Boolean Implements ISMSComposer.updatePersonalisedValuesEx
 
             assertComposer()
 
@@ -1052,7 +1052,7 @@ Namespace Request
         <ComVisible(True)> Public Function updatePersonalisedValuesExWithId( _
                 ByVal phoneNumber As String, _
                 ByVal newValues() As String, _
-                ByVal newMessageId As String) As Boolean
+                ByVal newMessageId As String) As Boolean Implements ISMSComposer.updatePersonalisedValuesExWithId
 
             assertComposer()
 

@@ -349,6 +349,7 @@ Public NotInheritable Class ScheduledMessageRequest
         If mc Is Nothing Then Throw New Exception("Invalid object reference for dispatching scheduled message.")
         If Not mc.isScheduled Then Throw New Exception("Message has not been scheduled for dispatch.")
 
+        setRequestResource(String.Format("{0}/dispatch", _baseResource))
         initHttpRequest()
         Dim dw As DataWriter = createDataWriter()
         writeRequestStreamData(dw.getDispatchScheduledMessageRequestData(mc.getTemplateId()))

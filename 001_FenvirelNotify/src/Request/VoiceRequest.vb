@@ -111,7 +111,15 @@ Namespace Request
             Dim lst As New List(Of VoiceComposer)
             lst.Add(DirectCast(_composer, VoiceComposer))
             Dim dw As DataWriter = createDataWriter()
-            writeRequestStreamData(dw.getVoiceRequestData(lst))
+            If TypeOf dw Is MultiPartDataWriter Then
+                ' The header names the body's boundary, and the body carries the audio file bytes.
+                _httpRequest.ContentType = String.Format("{0}; boundary={1}", _httpRequest.ContentType, CType(dw, MultiPartDataWriter).getDataBoundary())
+                Dim ms As New IO.MemoryStream
+                dw.writeVoiceRequest(lst, ms)
+                writeRequestStreamData(ms.ToArray())
+            Else
+                writeRequestStreamData(dw.getVoiceRequestData(lst))
+            End If
             ' The base response is re-read as a MessageResponse. That throws if the data fragment
             ' is not a messages block.
             Return Response.MessageResponse.create(MyBase.submit())

@@ -106,10 +106,10 @@ Namespace Response
                 Throw New Exception("Unknown response content type label.")
             End If
             Dim ct As String = RequestUtil.getDataContentTypeFromLabel(resp.ContentType)
-            ' For XML and JSON labels the body is expected to be base64 text holding gzip data.
+            ' For the gzbin XML and JSON labels the body is expected to be base64 text holding gzip data.
             ' Convert.FromBase64String throws FormatException on anything else. Other content
             ' types are parsed as raw text.
-            If ct = DataContentType.DCT_APP_XML OrElse ct = DataContentType.DCT_APP_JSON OrElse ct = DataContentType.DCT_TEXT_XML Then
+            If ct = DataContentType.DCT_GZBIN_XML OrElse ct = DataContentType.DCT_GZBIN_JSON Then
                 Dim bytes() As Byte = Convert.FromBase64String(respStr)
                 If bytes Is Nothing Then
                     Throw New Exception("Invalid response data for submitted request.")
@@ -124,7 +124,7 @@ Namespace Response
         <System.Runtime.InteropServices.ComVisible(False)> _
         Friend Sub assertRequestHandShake()
             Dim errMsg As String
-            If _requestHandShake = Enums.RequestHandshake.HSHK_ACK Then
+            If _requestHandShake = Enums.RequestHandshake.HSHK_OK Then
                 Return
             End If
             errMsg = "Request handshake failure!"

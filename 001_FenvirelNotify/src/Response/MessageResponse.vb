@@ -2,6 +2,7 @@ Imports Fenvirel.Notify.Collections
 Imports Fenvirel.Notify.Store
 Imports Fenvirel.Notify.Enums
 Imports Fenvirel.Notify.Build
+Imports Fenvirel.Notify.Build.Reader
 Imports System.Text.RegularExpressions
 
 Namespace Response
@@ -60,7 +61,7 @@ Namespace Response
             Dim done As Boolean = False
             ' done is never set. The loop ends only when the reader returns Nothing.
             While (Not done)
-                Dim msg As MessageReport = reader.getNextReport()
+                Dim msg As MessageReport = reader.read()
                 If msg Is Nothing Then
                     Exit While
                 End If

@@ -296,6 +296,20 @@ Namespace Utils
             Return stringBuilder.ToString
         End Function
 
+        ''' <summary>
+        ''' The inverse of gzDecompress: the gzip of the UTF-8 bytes of the text. Bodies sent under a
+        ''' gzbin label carry these bytes as base64.
+        ''' </summary>
+        Friend Shared Function gzCompress(ByVal data As String) As Byte()
+            Dim memStream As New MemoryStream()
+            Dim cmpStream As New GZipStream(memStream, CompressionMode.Compress)
+            Dim bytes() As Byte = Encoding.UTF8.GetBytes(data)
+            cmpStream.Write(bytes, 0, bytes.Length)
+            ' Closing the gzip stream writes its trailer; ToArray still works on the closed stream.
+            cmpStream.Close()
+            Return memStream.ToArray
+        End Function
+
 #End Region
 
 #Region "DateTime Format"
@@ -371,6 +385,36 @@ Namespace Utils
                 Case Else
                     Throw New System.Exception("Unknown composer category identifier.")
             End Select
+        End Function
+
+        ''' <summary>
+        ''' Returns the message category for its label, the inverse of getMessageCategoryLabel.
+        ''' Raises an exception if the label is unknown.
+        ''' </summary>
+        <System.Runtime.InteropServices.ComVisible(False)> _
+        Public Shared Function messageCategoryToEnum(ByVal label As String) As Enums.MessageCategory
+            Select Case label
+                Case "sms"
+                    Return Enums.MessageCategory.MC_SMS
+
+                Case "voice"
+                    Return Enums.MessageCategory.MC_VOICE
+
+                Case "ussd"
+                    Return Enums.MessageCategory.MC_USSD
+
+                Case Else
+                    Throw New System.Exception(String.Format("Unknown message category label '{0}'.", label))
+            End Select
+        End Function
+
+        ''' <summary>
+        ''' Builds a message report from the keys the report reader collects. The reader keeps the
+        ''' message reference under its element name, "batch"; the report reads it as "reference".
+        ''' </summary>
+        Friend Shared Function createReport(ByVal data As Dictionary(Of String, Object)) As Store.MessageReport
+            If data.ContainsKey("batch") Then data("reference") = data("batch")
+            Return Store.MessageReport.create(data)
         End Function
 
 #End Region

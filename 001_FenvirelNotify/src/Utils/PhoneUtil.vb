@@ -69,9 +69,9 @@ Namespace Utils
             ' For example, "+268 7612 3456" becomes "26876123456", and "0076123456" becomes
             ' "76123456".
             phonenum = Regex.Replace(phonenum, "[^\d]", String.Empty)
-            If (phonenum.Substring(0, 2) = "00") Then
+            If (phonenum.StartsWith("00")) Then
                 phonenum = phonenum.Substring(2)
-            ElseIf (phonenum.Substring(0, 1) = "0") Then
+            ElseIf (phonenum.StartsWith("0")) Then
                 phonenum = phonenum.Substring(1)
             End If
 

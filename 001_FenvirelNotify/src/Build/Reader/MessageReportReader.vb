@@ -2,7 +2,7 @@ Imports Fenvirel.Notify.Enums.DestinationStatus
 Imports Fenvirel.Notify.Collections
 Imports System.Xml
 Imports System.IO
-Imports Fenvirel.Notify.Report
+Imports Fenvirel.Notify.Store
 
 Namespace Build.Reader
 
@@ -46,13 +46,14 @@ Public Class MessageReportReader
                 Exit While
             End If
 
-            If (_xmlReader.Name.ToLower() <> "data") Then
-                ' Nodes are skipped until a data start element appears. End of input stops the
+            If (_xmlReader.Name.ToLower() <> "message") Then
+                ' Nodes are skipped until a message start element appears. End of input stops the
                 ' scan.
                 _done = Not _xmlReader.Read()
             End If
 
-            If (_xmlReader.IsStartElement AndAlso _xmlReader.Name.ToLower = "data") Then
+            ' Each message element gives one report; the caller asks for the next one.
+            If (_xmlReader.IsStartElement AndAlso _xmlReader.Name.ToLower = "message") Then
                 Return readMessageReport(_xmlReader)
             End If
         End While
@@ -65,12 +66,12 @@ Public Class MessageReportReader
         Dim report As MessageReport = Nothing
         Dim data As Dictionary(Of String, Object)
 
-        If (reader.Name.ToLower() = "data") Then
+        If (reader.Name.ToLower() = "message") Then
             data = New Dictionary(Of String, Object)
 
             While (Not done)
                 If (reader.NodeType = XmlNodeType.EndElement AndAlso _
-                    reader.Name.ToLower() = "data") Then
+                    reader.Name.ToLower() = "message") Then
                     reader.Read()
                     done = True
                     Exit While
@@ -103,13 +104,13 @@ Public Class MessageReportReader
                     ' The destinations reader consumes through the closing destinations tag,
                     ' leaving this loop on the next sibling.
                     Case "destinations" : data.Add("destinations", readMessageDestinations(reader))
-                    ' Unrecognised nodes, including the data start tag itself, are stepped over
+                    ' Unrecognised nodes, including the message start tag itself, are stepped over
                     ' one at a time.
                     Case Else : done = Not reader.Read()
                 End Select
             End While
 
-            ' A data element with no recognised children yields Nothing rather than a report.
+            ' A message element with no recognised children yields Nothing rather than a report.
             If (data.Count > 0) Then
                 report = Utils.MessageUtil.createReport(data)
             End If
@@ -130,7 +131,7 @@ Public Class MessageReportReader
                 If (dest Is Nothing) Then
                     Exit While
                 End If
-                destinations.add(dest)
+                destinations.addItem(dest)
             End While
 
             Return destinations
