@@ -113,7 +113,7 @@ namespace Fenvirel.xlMessenger.UI {
                 // Any scheme other than HTTPS, compared case-insensitively, gives a plain
                 // connection.
                 req.useSecureConnectionEx(_scheme.ToLower() == ConnectionSettings._PTCL_HTTPS_.ToLower(), Convert.ToInt32(_port));
-                req.setAuthModel(AuthModel._AM_LOGIN_PASSWORD_);
+                req.setAuthModel(AuthModel.PORTAL_PASS);
                 req.setAuthLogin(login);
                 req.setAuthPassword(password);
                 xMobileUI.setSecurityProtocol();
@@ -122,6 +122,7 @@ namespace Fenvirel.xlMessenger.UI {
                 // Set only once authenticate returns without throwing, so a failed attempt leaves
                 // the earlier state unchanged.
                 _authed = true;
+                Global.AuthProfile = _authPofile;
 
                 Thread.Sleep(800);
             }
@@ -161,6 +162,7 @@ namespace Fenvirel.xlMessenger.UI {
         internal void terminate() {
             _authPofile = null;
             _authed = false;
+            Global.AuthProfile = null;
         }
 
         internal bool authenticated() { return _authed; }

@@ -2,10 +2,9 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 using Fenvirel.Notify;
 using Fenvirel.Notify.Enums;
-using Fenvirel.Notify.Clients.Mobile;
 using Fenvirel.Notify.Compose;
 
-using ProgressStatusForm = Fenvirel.xlMessenger.UI.ProgressStatus;
+using ProgressStatusForm = Fenvirel.xlMessenger.UI.ProgressDlg;
 
 namespace Fenvirel.xlMessenger.UI
 {

@@ -4,7 +4,6 @@ using System.Windows.Forms;
 
 using Fenvirel.Notify.Compose;
 using Fenvirel.Notify.Enums;
-using Fenvirel.xlMessenger.Utils;
 
 namespace Fenvirel.xlMessenger.UI
 {
@@ -80,7 +79,7 @@ namespace Fenvirel.xlMessenger.UI
 
                         // Only SMS messages fill the detail boxes; other categories leave them
                         // empty.
-                        if (sessionMessage.Composer.getCategory() == MessageCategory.SMS)
+                        if (sessionMessage.Composer.getCategory() == MessageCategory.MC_SMS)
                         {
                               SMSComposer composer = sessionMessage.Composer as SMSComposer;
 
@@ -133,7 +132,7 @@ namespace Fenvirel.xlMessenger.UI
                         // Non-SMS rows show "N/A" for type and sender.
                         string msgType = "N/A";
                         string senderId = "N/A";
-                        if (category == MessageCategory.SMS)
+                        if (category == MessageCategory.MC_SMS)
                         {
                               msgType = getSMSTypeLabel((mesage.Composer as SMSComposer).getMessageType());
                               senderId = (mesage.Composer as SMSComposer).getSender();
@@ -155,11 +154,11 @@ namespace Fenvirel.xlMessenger.UI
             {
                   switch (category)
                   {
-                        case MessageCategory.SMS:
+                        case MessageCategory.MC_SMS:
                               return "SMS";
-                        case MessageCategory.USSD:
+                        case MessageCategory.MC_USSD:
                               return "USSD";
-                        case MessageCategory.VOICE:
+                        case MessageCategory.MC_VOICE:
                               return "Voice";
                         // Every category needs a case here, or loading the list throws.
                         default:
@@ -175,7 +174,7 @@ namespace Fenvirel.xlMessenger.UI
                               return "TEXT (GSM Default)";
                         case TextMessageType.UNICODE:
                               return "UNICODE";
-                        case TextMessageType.FLASH_DEFAULT:
+                        case TextMessageType.FLASH_TEXT:
                               return "FLASH (GSM Default)";
                         case TextMessageType.FLASH_UNICODE:
                               return "FLASH (UNICODE)";

@@ -4,7 +4,7 @@ using Fenvirel.Notify.Compose;
 using Fenvirel.Notify.Enums;
 using System.Windows.Forms;
 
-using ProgressStatusForm = Fenvirel.xlMessenger.UI.ProgressStatus;
+using ProgressStatusForm = Fenvirel.xlMessenger.UI.ProgressDlg;
 using Fenvirel.Notify;
 
 namespace Fenvirel.xlMessenger.UI

@@ -46,7 +46,7 @@ namespace Fenvirel.xlMessenger.UI
 
                 // Message, From and Length apply to SMS only, so an SMS delivery report has 12
                 // columns and a voice one has 9.
-                if (msgRept.getMessageCategory() == MessageCategory.SMS)
+                if (msgRept.getMessageCategory() == MessageCategory.MC_SMS)
                     cols += 3;
            }
 
@@ -64,7 +64,7 @@ namespace Fenvirel.xlMessenger.UI
                 data[rowId, colId++] = "Country";
                 data[rowId, colId++] = "Message Type";
 
-                if (msgRept.getMessageCategory() == MessageCategory.SMS)
+                if (msgRept.getMessageCategory() == MessageCategory.MC_SMS)
                 {
                     data[rowId, colId++] = "Message";
                     data[rowId, colId++] = "From";
@@ -97,7 +97,7 @@ namespace Fenvirel.xlMessenger.UI
                     data[rowId, colId++] = dest.getCountry();
                     data[rowId, colId++] = getMessageTypeLabel(msgRept);
 
-                    if (msgRept.getMessageCategory() == MessageCategory.SMS)
+                    if (msgRept.getMessageCategory() == MessageCategory.MC_SMS)
                     {
                         // A personalised send carries its own text for each destination; otherwise
                         // every row shows the shared message.
@@ -116,9 +116,9 @@ namespace Fenvirel.xlMessenger.UI
                 // Message status and status description.
                 DestinationStatus destStatus = dest.getStatus();
                 // For a dynamic status the numeric status id is shown instead of the enum name.
-                string statusStr = destStatus == DestinationStatus.Dynamic_Status ?
+                string statusStr = destStatus == DestinationStatus.DS_UNKNOWN ?
                         dest.getStatusId().ToString() : destStatus.ToString();
-                // The "DS_" prefix of the enum name is removed, so DS_QUEUED shows as QUEUED.
+                // The "DS_" prefix of the enum name is removed, so DS_SUBMIT_QUEUED shows as SUBMIT_QUEUED.
                 data[rowId, colId++] = Regex.Replace(statusStr, @"^DS_", "");
                 data[rowId, colId++] = getStatusDescription(destStatus);
 
@@ -164,7 +164,7 @@ namespace Fenvirel.xlMessenger.UI
                 cells[visRowId, visColId].Value2 = "Message Type";
                 cells[visRowId, visColId++].ColumnWidth = 18;
 
-                if (msgRept.getMessageCategory() == MessageCategory.SMS)
+                if (msgRept.getMessageCategory() == MessageCategory.MC_SMS)
                 {
                     cells[visRowId, visColId].Value2 = "Message";
                     cells[visRowId, visColId++].ColumnWidth = 30;
@@ -332,11 +332,11 @@ namespace Fenvirel.xlMessenger.UI
         {
             switch (report.getMessageCategory())
             {
-                case MessageCategory.SMS:
+                case MessageCategory.MC_SMS:
                     // The generic message type value is read as a text message type only for SMS.
                     return getSMSTypeLabel((TextMessageType)report.getMessageType());
 
-                case MessageCategory.VOICE:
+                case MessageCategory.MC_VOICE:
                     return "Voice";
             }
 
@@ -357,7 +357,7 @@ namespace Fenvirel.xlMessenger.UI
                 case TextMessageType.FLASH_TEXT:
                     return "Flash (GSM Default)";
 
-                case TextMessageType.UNICODE_FLASH_TEXT:
+                case TextMessageType.FLASH_UNICODE:
                     return "Flash (Unicode)";
 
                 case TextMessageType.WAP_PUSH:
@@ -375,120 +375,120 @@ namespace Fenvirel.xlMessenger.UI
         {
             switch (status)
             {
-                case DestinationStatus.Dynamic_Status:
+                case DestinationStatus.DS_UNKNOWN:
                     return "Unknown destination status";
 
-                case DestinationStatus.DS_CANCELLED:
+                case DestinationStatus.DS_SCHEDULE_CANCELLED:
                     return "Message scheduling cancelled";
 
-                case DestinationStatus.DS_DELETED:
+                case DestinationStatus.DS_SCHEDULE_DELETED:
                     return "Scheduled message deleted";
 
-                case DestinationStatus.DS_DELIVERY_SCHEDULED:
+                case DestinationStatus.DS_SUBMIT_SCHEDULED:
                     return "Message submission scheduled";
 
-                case DestinationStatus.DS_DESTINATION_BASE_STATUS:
+                case DestinationStatus.DS_SUBMIT_ENROUTE:
                     return "Message is dispatched";
 
-                case DestinationStatus.DS_DESTINATION_BASE_STATUS_2:
+                case DestinationStatus.DS_SUBMIT_PENDING_ACK:
                     return "Submitted; pending acknowledgement";
                   
-                case DestinationStatus.DS_PROCESSING:
+                case DestinationStatus.DS_SUBMIT_PROCESSING:
                     return "Processing message for submission";
 
-                case DestinationStatus.DS_QUEUED:
+                case DestinationStatus.DS_SUBMIT_QUEUED:
                     return "Message has been queued";
 
-                case DestinationStatus.DS_REMOTE_DELIVERED:
+                case DestinationStatus.DS_PENDING_DELIV_REPT:
                     return "Submitted; pending delivery report";
 
-                case DestinationStatus.DS_REMOTE_DELIVERED_ACKNOWLEDGED:
+                case DestinationStatus.DS_SUBMITTED:
                     return "Message has been submitted";
 
-                case DestinationStatus.DS_REMOTE_DELIVERED_CONFIRMED:
+                case DestinationStatus.DS_DELIVERED:
                     return "Message has been delivered";
 
-                case DestinationStatus.DS_REMOTE_EXPIRED:
+                case DestinationStatus.DS_EXPIRED:
                     return "Message delivery expired";
 
-                case DestinationStatus.DS_REMOTE_FAILED:
+                case DestinationStatus.DS_UNDELIVERED:
                     return "Message not delivered";
               
-                case DestinationStatus.DS_REMOTE_REJECTED:
+                case DestinationStatus.DS_REJECTED:
                 // Unpaid messages are described the same as rejected ones.
-                case DestinationStatus.DS_REMOTE_UNPAID:
+                case DestinationStatus.DS_REJECTED_CREDIT_HOLD:
                     return "Message is rejected";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_EMPTY_PERSONALISED_VALUE:
+                case DestinationStatus.DS_REJECTED_VALUES_EMPTY:
                     return "Rejected; personalised values empty";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_MISSING_PERSONALISED_VALUE:
+                case DestinationStatus.DS_REJECTED_VALUES_MISVAL:
                     return "Rejected; missing personalised value";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_PERSONALISED_VALUE_EXISTS:
+                case DestinationStatus.DS_REJECTED_VALUES_EXISTS:
                     return "Rejected; personalised value exists";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_PERSONALISED_VALUES_COUNT:
+                case DestinationStatus.DS_REJECTED_VALUES_COUNT:
                     return "Rejected; personalised values count";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_PHONE_NO:
+                case DestinationStatus.DS_REJECTED_DESTINATION:
                     return "Rejected; destination";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_PHONE_NO_EXISTS:
+                case DestinationStatus.DS_REJECTED_DESTINATION_DUPLICATE:
                     return "Rejected; destination exists";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_NOT_ENOUGH_CREDITS:
+                case DestinationStatus.DS_REJECTED_INSUFF_CREDIT:
                     return "Rejected; insufficient credit";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_NETWORK_NOT_PERMITED:
+                case DestinationStatus.DS_REJECTED_NETWORK:
                     return "Rejected; network not permitted";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_NETWORK_IGNORED:
+                case DestinationStatus.DS_REJECTED_NETWORK_IGNORED:
                     return "Rejected; network ignored";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_MESSAGE_ERROR:
+                case DestinationStatus.DS_REJECTED_MESSAGE:
                     return "Rejected; invalid message";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_TYPE_ERROR:
+                case DestinationStatus.DS_REJECTED_MESSAGE_TYPE:
                     return "Rejected; message type";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_SENDER_NOT_VALID:
+                case DestinationStatus.DS_REJECTED_SENDER:
                     return "Rejected; invalid sender";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_SENDER_NUMERIC:
+                case DestinationStatus.DS_REJECTED_SENDER_NUMERIC:
                     return "Rejected; numeric sender";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_SENDER_UNREGISTERED:
+                case DestinationStatus.DS_REJECTED_SENDER_UNREGISTERED:
                     return "Rejected; unregistered sender";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_ROUTE:
+                case DestinationStatus.DS_REJECTED_OPERATOR:
                     return "Rejected; operator or route not permitted";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_SPAM_FLAGED:
+                case DestinationStatus.DS_REJECTED_OPERATOR_SPAM:
                     return "Rejected; spam flagged";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_MSGID_EXIST:
+                case DestinationStatus.DS_REJECTED_MSGID_DUPLICATE:
                     return "Rejected; message identifier exists";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_MSGID_LENGTH:
+                case DestinationStatus.DS_REJECTED_MSGID_LENGTH:
                     return "Rejected; message identifier length";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_MSGID_NOT_VALID:
+                case DestinationStatus.DS_REJECTED_MSGID_INVALID:
                     return "Rejected; invalid message identifier";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_NO_CONNECTION:
+                case DestinationStatus.DS_REJECTED_UNAV_CONN:
                     return "Rejected: connection unavailable";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_SEND_ON_DATE_INVALID:
+                case DestinationStatus.DS_REJECTED_SCHEDULE:
                     return "Rejected; invalid scheduling date";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_WAPPUSH_TITLE:
+                case DestinationStatus.DS_REJECTED_WAP_TITLE:
                     return "Rejected; wap push title";
 
-                case DestinationStatus.DS_REMOTE_REJECTED_WAPPUSH_URL:
+                case DestinationStatus.DS_REJECTED_WAP_URL:
                     return "Rejected; wap push URL";
 
-                case DestinationStatus.DS_QUEUE_LIMIT_EXCEEDED:
+                case DestinationStatus.DS_IGNORED_LOAD_MAX:
                     return "Maximum load exceeded";
             }
 

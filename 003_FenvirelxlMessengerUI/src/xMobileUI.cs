@@ -8,17 +8,15 @@ using System.Net;
 
 using NetOffice.ExcelApi;
 using Excel = NetOffice.ExcelApi.Tools;
-using DataType = NetOffice.ExcelApi.Enums.DataType;
 
 using Fenvirel.Notify;
-using Fenvirel.Notify.Core;
 using Fenvirel.Notify.Enums;
 using Fenvirel.Notify.Request;
 using Fenvirel.Notify.Compose;
 using Fenvirel.Notify.Response;
+using Fenvirel.Notify.Collections;
 
 using Fenvirel.xlMessenger.UI.Messaging.SMS;
-using Fenvirel.xlMessenger.UI.Messaging.Email;
 
 namespace Fenvirel.xlMessenger.UI
 {
@@ -98,7 +96,7 @@ namespace Fenvirel.xlMessenger.UI
         /// </summary>
         internal static void updateProgressStep(ProgressDlg pgs, int step)
         {
-            while (!pgs.Visible) System.Threading.Thread.Sleep(10);
+            while (!pgs.Visible || !pgs.IsHandleCreated) System.Threading.Thread.Sleep(10);
 
             // Marshals the step update onto the dialog's UI thread.
             pgs.Invoke((MethodInvoker)delegate
@@ -178,10 +176,11 @@ namespace Fenvirel.xlMessenger.UI
             }
 
             // This point is reached only when DoWork did not call setError, so slot 1 now holds
-            // the result of loadMessages and no longer holds the start date.
-            List<Composer> composers = param[1] as List<Composer>;
+            // the result of loadMessages and no longer holds the start date; the library gives
+            // null rather than an empty list when none is scheduled.
+            MessageComposerList composers = param[1] as MessageComposerList;
 
-            if (composers.Count == 0)
+            if (composers == null || composers.getCount() == 0)
             {
                 MessageBox.Show("There are no scheduled messages.", Global.AppName, MessageBoxButtons.OK, MessageBoxIcon.Information);
                 return;
@@ -211,7 +210,7 @@ namespace Fenvirel.xlMessenger.UI
             try
             {
                 ScheduledMessageRequest scheduleReq = new ScheduledMessageRequest(Global.AuthProfile);
-                MessageCategory category = MessageCategory.SMS;
+                MessageCategory category = MessageCategory.MC_SMS;
 
                 if (dtFrom.HasValue && dtFrom.HasValue && dtTo.HasValue && dtTo.HasValue)
                     args[1] = scheduleReq.loadMessages(category, dtFrom.Value, dtTo.Value);
@@ -257,7 +256,7 @@ namespace Fenvirel.xlMessenger.UI
         {
             try
             {
-                SessionMessage message = SessionMessages.getMessage(MessageCategory.SMS);
+                SessionMessage message = SessionMessages.getMessage(MessageCategory.MC_SMS);
 
                 // A null result means no session message was chosen, so nothing is requested.
                 if (message == null)
@@ -319,7 +318,7 @@ namespace Fenvirel.xlMessenger.UI
         {
             try
             {
-                SessionMessage message = SessionMessages.getMessage(MessageCategory.SMS);
+                SessionMessage message = SessionMessages.getMessage(MessageCategory.MC_SMS);
 
                 if (message == null)
                     return;
@@ -404,6 +403,7 @@ namespace Fenvirel.xlMessenger.UI
             if (msgDlg == null)
                 return;
 
+            sheetCols = ExcelApplication.getUsedSheetColumns();
             msgDlg.setSheetColumns(sheetCols);
         }
 
@@ -510,6 +510,12 @@ namespace Fenvirel.xlMessenger.UI
             // program.
             url_process.StartInfo.UseShellExecute = true;
             url_process.StartInfo.FileName = url;
+            // Mono on Linux does not pass a URL on to the desktop's opener, so it is named here.
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                url_process.StartInfo.FileName = "xdg-open";
+                url_process.StartInfo.Arguments = url;
+            }
             url_process.Start();
         }
         #endregion

@@ -4,7 +4,6 @@ using System.Windows.Forms;
 using Fenvirel.Notify.Request;
 using Fenvirel.Notify.Enums;
 using Fenvirel.Notify.Utils;
-using xlMessenger.UI.Xls;
 using ExcelApi = NetOffice.ExcelApi;
 using Request = Fenvirel.Notify.Request;
 
@@ -88,6 +87,14 @@ namespace Fenvirel.xlMessenger.UI.Messaging
         public int getAddedDestinationsCount()
         {
             return _addedCount;
+        }
+
+        /// <summary>
+        /// Gets the numbers not added, each as { number, reason }.
+        /// </summary>
+        public List<string[]> getRejectedDestinations()
+        {
+            return _rejected;
         }
 
         public int addFromCustomList( List<string> list )
@@ -273,7 +280,8 @@ namespace Fenvirel.xlMessenger.UI.Messaging
 
                 List<string> rowValues = getRowColumnVariables(sheet, row);
 
-                // Rows with an empty phone cell produce no destination and no rejection entry.
+                // Rows with an empty phone cell, or an ignored missing value, produce no destination
+                // and no rejection entry.
                 if (rowValues == null)
                 {
                     continue;
@@ -297,13 +305,13 @@ namespace Fenvirel.xlMessenger.UI.Messaging
             // holds a column name at index 0 and a flag at index 1.
             object[] phoneInfo = _variablesColumns["Phone Number"];
             int phoneColumn = ExcelApplication.columnNameToNumber(phoneInfo[0].ToString());
-            // A flag of 0 selects the cell's displayed Text. Any other value selects the raw
-            // Value2.
+            // A flag of 0 selects the raw Value2. Any other value ("Use Displayed Text" ticked)
+            // selects the cell's displayed Text.
             bool phoneUseValue = Convert.ToInt32(phoneInfo[1]) == 0;
 
             ExcelApi.Range cell = sheet.Cells[rowNumber, phoneColumn] as ExcelApi.Range;
 
-            object value = (phoneUseValue) ? cell.Text : cell.Value2;
+            object value = (phoneUseValue) ? cell.Value2 : cell.Text;
 
             // A null or empty phone cell marks the whole row as having no destination.
             if (value == null || string.IsNullOrEmpty(value.ToString()))
@@ -325,8 +333,17 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                 phoneColumn = ExcelApplication.columnNameToNumber(columnData.Value[0].ToString());
                 cell = sheet.Cells[rowNumber, phoneColumn] as ExcelApi.Range;
 
-                value = (phoneUseValue) ? cell.Value2 : cell.Text;
-                values.Add(value.ToString());
+                value = (Convert.ToInt32(columnData.Value[1]) == 0) ? cell.Value2 : cell.Text;
+                string str = Convert.ToString(value);
+
+                // An empty value takes its replacement; without one the row is skipped when
+                // missing values are ignored.
+                if (string.IsNullOrEmpty(str) && _missingReplacements != null && _missingReplacements.ContainsKey(columnData.Key))
+                    str = _missingReplacements[columnData.Key];
+                if (string.IsNullOrEmpty(str) && _ignoreMissing)
+                    return null;
+
+                values.Add(str);
             }
 
             return values;
@@ -487,7 +504,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                         // Added is recorded in _rejected with a readable reason.
                         NumberAddInfo addInfo = addRequestDestination(request, phone, data);
 
-                        if (addInfo == NumberAddInfo.Added)
+                        if (addInfo == NumberAddInfo.NAI_OK)
                         {
                             _addedCount++;
 
@@ -550,37 +567,37 @@ namespace Fenvirel.xlMessenger.UI.Messaging
         {
             switch (info)
             {
-                case NumberAddInfo.DestinationExists:
+                case NumberAddInfo.NAI_REJTD_EXISTS:
                     return "Destination already exists";
 
-                case NumberAddInfo.InvalidDestination:
+                case NumberAddInfo.NAI_REJTD_INVALID:
                     return "Invalid message phone number destination";
 
-                case NumberAddInfo.GroupUidExists:
+                case NumberAddInfo.NAI_REJTD_MSGID_EXISTS:
                     return "Message identifier already exists";
 
-                case NumberAddInfo.InvalidGroupUid:
+                case NumberAddInfo.NAI_REJTD_MSGID_INVALID:
                     return "Invalid message identifier";
 
-                case NumberAddInfo.InvalidGroupUidLength:
+                case NumberAddInfo.NAI_REJTD_MSGID_LENGTH:
                     return "Invalid message identifier length";
 
-                case NumberAddInfo.MessageNotPersonalised:
+                case NumberAddInfo.NAI_REJTD_NON_PSND:
                     return "Message is not personalised";
 
-                case NumberAddInfo.NotAllowedRoute:
+                case NumberAddInfo.NAI_REJTD_ROUTE:
                     return "Invalid or network route not permitted";
 
-                case NumberAddInfo.NotMatchValues:
+                case NumberAddInfo.NAI_REJTD_VALUES_COUNT:
                     return "Mismatch variables and values count";
 
-                case NumberAddInfo.PersonalisedValueEmptyEntry:
+                case NumberAddInfo.NAI_REJTD_VALUES_EMPTY:
                     return "Empty personalised values";
 
-                case NumberAddInfo.PersonalisedValueExits:
+                case NumberAddInfo.NAI_REJTD_VALUES_EXIST:
                     return "Personalised values already exist";
 
-                case NumberAddInfo.PersonalisedValueMissing:
+                case NumberAddInfo.NAI_REJTD_VALUES_MISVAL:
                     return "Missing personalised value";
 
                 default:

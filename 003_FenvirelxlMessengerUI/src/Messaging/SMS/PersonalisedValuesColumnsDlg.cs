@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
-using Global = Fenvirel.xlMessenger.UI.Globals;
+using Global = Fenvirel.xlMessenger.UI.Global;
 
 namespace Fenvirel.xlMessenger.UI.Messaging.SMS
 {
@@ -24,8 +24,8 @@ namespace Fenvirel.xlMessenger.UI.Messaging.SMS
         private Button btnOK;
         private Button btnCancel;
         private DataGridViewTextBoxColumn colVariable;
-        private DataGridViewTextBoxColumn colExcelColumn;
-        private DataGridViewTextBoxColumn colDisplayedText;
+        private DataGridViewComboBoxColumn colExcelColumn;
+        private DataGridViewCheckBoxColumn colDisplayedText;
 
         public PersonalisedValuesColumnsDlg()
         {
@@ -189,8 +189,6 @@ namespace Fenvirel.xlMessenger.UI.Messaging.SMS
         {
             try
             {
-                this.Hide();
-
                 PersonalisedValuesOptionsDlg dlgOptions = new PersonalisedValuesOptionsDlg();
                 dlgOptions.setVariables(_variables);
 
@@ -202,8 +200,6 @@ namespace Fenvirel.xlMessenger.UI.Messaging.SMS
                     this._exlusionRows = dlgOptions.getExclusionRows();
                     this._ignoreMissing = dlgOptions.ignoreMissing();
                 }
-
-                this.Show();
             }
             catch (Exception ex)
             {
@@ -252,8 +248,8 @@ namespace Fenvirel.xlMessenger.UI.Messaging.SMS
             DataGridViewCellStyle displayedTextStyle = new DataGridViewCellStyle();
             this.dataGridView1 = new DataGridView();
             this.colVariable = new DataGridViewTextBoxColumn();
-            this.colExcelColumn = new DataGridViewTextBoxColumn();
-            this.colDisplayedText = new DataGridViewTextBoxColumn();
+            this.colExcelColumn = new DataGridViewComboBoxColumn();
+            this.colDisplayedText = new DataGridViewCheckBoxColumn();
             this.lblInfo = new Label();
             this.btnOptions = new Button();
             this.btnOK = new Button();
