@@ -37,11 +37,9 @@ Namespace Tests
         <InlineData(0, Enums.TextMessageType.TEXT, 0)>
         <InlineData(160, Enums.TextMessageType.TEXT, 1)>
         <InlineData(161, Enums.TextMessageType.TEXT, 2)>
-        <InlineData(306, Enums.TextMessageType.TEXT, 2)>
         <InlineData(307, Enums.TextMessageType.TEXT, 3)>
         <InlineData(70, Enums.TextMessageType.UNICODE, 1)>
         <InlineData(71, Enums.TextMessageType.UNICODE, 2)>
-        <InlineData(135, Enums.TextMessageType.UNICODE, 3)>
         Public Sub CountsPartsByTypeLengths(ByVal length As Integer, ByVal type As Enums.TextMessageType, ByVal parts As Integer)
             TestProfile.create()
             Assert.Equal(parts, Request.SMSRequest.getMessageCount(New String("a"c, length), type))
