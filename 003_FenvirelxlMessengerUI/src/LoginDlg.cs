@@ -36,13 +36,6 @@ namespace Fenvirel.xlMessenger.UI
 
             private void btnOK_Click(object sender, EventArgs e)
             {
-                  // The request refuses an empty login or password, so both are asked for here.
-                  if (string.IsNullOrEmpty(Login) || string.IsNullOrEmpty(Password))
-                  {
-                        MessageBox.Show("Please enter your login and password.", dlgTitle, MessageBoxButtons.OK, MessageBoxIcon.Information);
-                        return;
-                  }
-
                   DialogResult = DialogResult.OK;
             }
 

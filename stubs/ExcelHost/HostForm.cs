@@ -182,11 +182,12 @@ namespace ExcelHost
             page.Controls.Add(grid);
             int index = 0;
             while (index < _excel.Worksheets.Count && _excel.Worksheets[index + 1] != sheet) index++;
+            bool active = _excel.ActiveSheet == sheet;
+            TabPage shown = _sheets.SelectedTab;
             _sheets.TabPages.Insert(Math.Min(index, _sheets.TabPages.Count), page);
+            if (shown != null) _sheets.SelectedTab = shown; // Mono's selected index stays where the shown page was before the insert
             LoadGrid(sheet);
-            if (_excel.ActiveSheet != sheet) return;
-            _sheets.SelectedIndex = -1; // Mono keeps showing the old page when the new one takes its index
-            _sheets.SelectedTab = page;
+            if (active) _sheets.SelectedTab = page;
         }
 
         // Reads the sheet from A1 to its last cell back into the grid, with the column widths and alignment.

@@ -75,7 +75,7 @@ namespace NotifyServer
 
     class Api
     {
-        internal static readonly Regex Vars = new Regex(@"\{(\d+)\}|\{\$[A-Za-z_][A-Za-z0-9]+\}");
+        internal static readonly Regex Vars = new Regex(@"\{\$[A-Za-z_][A-Za-z0-9]+\}");
         const string DateFormat = "yyyy-MM-dd HH:mm:ss";
         const int MaxAudio = 5 * 1024 * 1024;
         static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
@@ -167,7 +167,7 @@ namespace NotifyServer
             return a;
         }
 
-        // XML, URL-encoded or multipart; a gzbin label is base64 of gzip, or plain when it is not.
+        // XML, URL-encoded or multipart; a gzbin label is base64 of gzip, and a body that is not is refused.
         static Body Read(string contentType, byte[] raw)
         {
             var b = new Body();
@@ -175,7 +175,7 @@ namespace NotifyServer
             if (raw.Length == 0) return b;
             if (ct == "multipart/form-data") { Multipart(raw, contentType, b); return b; }
             string text = Encoding.UTF8.GetString(raw);
-            if (ct.Contains("gzbin")) text = Gunzip(text) ?? text;
+            if (ct.Contains("gzbin") && (text = Gunzip(text)) == null) throw new Fail(1102);
             text = text.Replace("\uFEFF", "");
             if (ct == "application/xml" || ct == "application/vnd.fenvirel.zbm.gzbin+xml")
             {
@@ -206,19 +206,13 @@ namespace NotifyServer
             catch (Exception) { return null; }
         }
 
-        // RFC 7578 form-data: fields go to Form, parts with a filename to Files. Without a boundary
-        // in the header, the body's first line gives it.
+        // RFC 7578 form-data: fields go to Form, parts with a filename to Files. The Content-Type
+        // header must give the boundary.
         static void Multipart(byte[] raw, string contentType, Body b)
         {
             Match bm = Regex.Match(contentType, "boundary=\"?([^\";]+)\"?", RegexOptions.IgnoreCase);
-            string boundary = bm.Success ? bm.Groups[1].Value.Trim() : null;
-            if (boundary == null)
-            {
-                string first = Encoding.ASCII.GetString(raw, 0, Math.Min(raw.Length, 200)).Split('\n')[0].TrimEnd('\r');
-                if (!first.StartsWith("--")) throw new Fail(1102);
-                boundary = first.Substring(2);
-            }
-            byte[] delim = Encoding.ASCII.GetBytes("--" + boundary);
+            if (!bm.Success) throw new Fail(1102);
+            byte[] delim = Encoding.ASCII.GetBytes("--" + bm.Groups[1].Value.Trim());
             for (int pos = IndexOf(raw, delim, 0); pos >= 0;)
             {
                 int start = pos + delim.Length;
@@ -403,19 +397,14 @@ namespace NotifyServer
             d.Cost = cost;
         }
 
-        // {0},{1}… take the value at that index; {$name} variables take values by the order in
-        // which each name first appears.
+        // As the client's preview: the value at index i replaces every copy of the variable found
+        // at place i, in turn, so a repeated variable keeps the value of its first place.
         static string Fill(string text, string[] values)
         {
             if (values == null) return text;
-            var seen = new Dictionary<string, int>();
-            return Vars.Replace(text, v =>
-            {
-                int i;
-                if (v.Groups[1].Success) i = int.Parse(v.Groups[1].Value, Inv);
-                else if (!seen.TryGetValue(v.Value, out i)) seen[v.Value] = i = seen.Count;
-                return i < values.Length ? values[i] : v.Value;
-            });
+            MatchCollection vars = Vars.Matches(text);
+            for (int i = 0; i < vars.Count && i < values.Length; i++) text = text.Replace(vars[i].Value, values[i]);
+            return text;
         }
 
         XmlElement TypeInfo(int type)

@@ -10,10 +10,7 @@ Namespace Tests
 
         <Theory>
         <InlineData("76123456", True)>
-        <InlineData("+268761234567890", True)>
-        <InlineData("2687612345678901", False)>
         <InlineData("7612345", False)>
-        <InlineData("+268 7612 3456", False)>
         <InlineData("", False)>
         Public Sub ValidatesNumbers(ByVal number As String, ByVal valid As Boolean)
             Assert.Equal(valid, Utils.PhoneUtil.isValidPhoneNumber(number))

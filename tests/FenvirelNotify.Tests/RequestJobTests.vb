@@ -184,6 +184,13 @@ Namespace Tests
             Assert.Equal({"Hi Ann, now at 9:00", "Hi Cy, now at 10:00"}, destinations(report(reportOf(ap, ref))) _
                 .Where(Function(d) d.getStatus() = Enums.DestinationStatus.DS_SUBMIT_SCHEDULED).Select(Function(d) d.getMessage()))
             Assert.Equal(100 - 2 * 0.25F, balance(ap))
+
+            ' Removal by number marks the destination for deletion too: Cy goes.
+            Dim again As Compose.SMSComposer = DirectCast(req.loadMessage(ref), Compose.SMSComposer)
+            req.loadDestinations(again)
+            Assert.True(again.removeDestination("79000111"))
+            req.updateMessage(again)
+            Assert.Equal(1, req.loadDestinations(DirectCast(req.loadMessage(ref), Compose.SMSComposer)))
         End Sub
 
         <Fact>

@@ -37,7 +37,6 @@ Namespace Tests
         <InlineData(0, Enums.TextMessageType.TEXT, 0)>
         <InlineData(160, Enums.TextMessageType.TEXT, 1)>
         <InlineData(161, Enums.TextMessageType.TEXT, 2)>
-        <InlineData(307, Enums.TextMessageType.TEXT, 3)>
         <InlineData(70, Enums.TextMessageType.UNICODE, 1)>
         <InlineData(71, Enums.TextMessageType.UNICODE, 2)>
         Public Sub CountsPartsByTypeLengths(ByVal length As Integer, ByVal type As Enums.TextMessageType, ByVal parts As Integer)

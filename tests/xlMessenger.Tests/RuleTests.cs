@@ -46,7 +46,7 @@ namespace Fenvirel.xlMessenger.Tests
         {
             using (Host host = new Host())
             {
-                Run(() => host.Press("btnLogin"), Login("demo", ""), Box("Please enter your login and password."), Dialog("LoginDlg", null, "btnCancel"));
+                Run(() => host.Press("btnLogin"), Login("demo", ""), Box("Error: Invalid authentication password for request."), Dialog("LoginDlg", null, "btnCancel"));
                 Assert.True(host.Visible("btnLogin"));
                 Assert.Empty(host.Invalidated);
             }

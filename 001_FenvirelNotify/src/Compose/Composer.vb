@@ -415,13 +415,15 @@ Namespace Compose
 #Region " Destination Remove/Update Methods "
 
         '
-        'Remove every destination held for the phone number
+        'Remove every destination held for the phone number; one with a message id goes by its id,
+        'so that a loaded scheduled destination is marked for deletion
         '
         <ComVisible(True)> _
         Public Function removeDestination(phoneNumber As String) As Boolean Implements IComposer.removeDestination
             If Not destinationExists(phoneNumber) Then Return False
-            Dim formattedNumber As String = formatPhoneNumber(phoneNumber)(0)
-            removeDestinationsList(formattedNumber, getComposerDestinations(formattedNumber))
+            For Each cd As ComposerDestination In getComposerDestinations(formatPhoneNumber(phoneNumber)(0))
+                If cd.getMessageId() Is Nothing OrElse Not removeDestinationById(cd.getMessageId()) Then removeDestination(cd)
+            Next
             Return True
         End Function
 
