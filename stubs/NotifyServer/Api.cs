@@ -175,7 +175,7 @@ namespace NotifyServer
             if (raw.Length == 0) return b;
             if (ct == "multipart/form-data") { Multipart(raw, contentType, b); return b; }
             string text = Encoding.UTF8.GetString(raw);
-            if (ct.Contains("gzbin") && (text = Gunzip(text)) == null) throw new Fail(1102);
+            if (ct.Contains("gzbin")) text = Gunzip(text) ?? throw new Fail(1102);
             text = text.Replace("\uFEFF", "");
             if (ct == "application/xml" || ct == "application/vnd.fenvirel.zbm.gzbin+xml")
             {
