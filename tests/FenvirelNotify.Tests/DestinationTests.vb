@@ -18,6 +18,7 @@ Namespace Tests
             Assert.Equal(Enums.NumberAddInfo.NAI_REJTD_EXISTS, req.addDestination("+26876123456", False))
             Assert.Equal(Enums.NumberAddInfo.NAI_REJTD_INVALID, req.addDestination("7612-3456", False))
             Assert.Equal(Enums.NumberAddInfo.NAI_REJTD_ROUTE, req.addDestination("+447700900123", False))
+            Assert.Equal(Enums.NumberAddInfo.NAI_REJTD_ROUTE, req.addDestination("+4426876123456", False))
             Assert.Throws(Of Exception)(Function() req.addDestination("+447700900123"))
             Assert.Equal(1, req.getDestinationsCount())
         End Sub

@@ -62,6 +62,15 @@ Namespace Tests
             Assert.Equal(100.0F, r.getBalance())
             Assert.Equal("SZL", r.getCurrencyCode())
             Assert.True(r.isCurrencyPriced())
+
+            ' A comma-separated culture reads the server's dot the same way.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Assert.Equal(0.3F, DirectCast(New Request.CreditBalanceRequest(login("thrifty", "pennies")).submit(), Response.CreditBalanceResponse).getBalance())
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
         End Sub
 
         <Fact>
@@ -74,6 +83,17 @@ Namespace Tests
             Assert.Equal(2, d.getMessageCount())
             Assert.Equal("26876123456", d.getPhoneNumber())
             Assert.False(String.IsNullOrEmpty(d.getMessageId()))
+
+            ' By login and password, the handlers see the progress and the completion.
+            Dim sc As New Compose.SMSComposer(ap)
+            sc.setSender("ACME")
+            sc.setMessage("Hi")
+            sc.addDestination("76123456")
+            Dim seen As New List(Of Integer)
+            Request.SMSRequest.submitComposer(sc, CObj("demo"), "s3cret",
+                New Events.SubmitProgressEventHandler(Sub(s, ea) seen.Add(ea.getPercentage())),
+                New Events.SubmitCompletedEventHandler(Sub(s) seen.Add(-1)))
+            Assert.Equal({100, -1}, seen.Skip(seen.Count - 2))
 
             ' Personalised, URL-encoded: each destination gets its own text.
             Dim req As New Request.SMSRequest(ap)
@@ -92,7 +112,7 @@ Namespace Tests
             req.setScheduleDateTime(tomorrow(), "+02:00")
             Assert.Equal(Enums.DestinationStatus.DS_SUBMIT_SCHEDULED, destinations(report(req.submit()))(0).getStatus())
 
-            Assert.Equal(100 - 5 * 0.25F, balance(ap))
+            Assert.Equal(100 - 6 * 0.25F, balance(ap))
         End Sub
 
         <Fact>
@@ -159,6 +179,10 @@ Namespace Tests
             Dim ds As List(Of Store.MessageDestination) = destinations(report(dreq.submit()))
             Assert.Equal("26878111222", ds.Single().getPhoneNumber())
             Assert.Equal(Enums.DestinationStatus.DS_DELIVERED, ds.Single().getStatus())
+
+            ' Reports come gzipped: a character split by a 4096-byte read is decoded whole.
+            Dim text As String = "x" & New String("é"c, 3000)
+            Assert.Equal(text, Utils.MessageUtil.gzDecompress(Utils.MessageUtil.gzCompress(text)))
         End Sub
 
         <Fact>

@@ -51,6 +51,8 @@ Namespace Tests
             Assert.Equal(Enums.TextMessageType.UNICODE, req.getMessageType())
             req.setMessageTypeEx(0)
             Assert.Equal(Enums.TextMessageType.TEXT, req.getMessageType())
+            req.setMessageTypeEx(CShort(2))
+            Assert.Equal(Enums.TextMessageType.FLASH_TEXT, req.getMessageType())
         End Sub
 
         <Fact>
@@ -66,6 +68,12 @@ Namespace Tests
             req.setMessage("Hi all")
             req.addDestination("76123456", False)
 
+            req.setMessage("Hi {$name}")
+            Assert.Equal(0, req.getDestinationsCount())
+
+            ' Numbers added before any text have no values for a first personalised text.
+            req = New Request.SMSRequest(TestProfile.create())
+            req.addDestination("76123456", False)
             req.setMessage("Hi {$name}")
             Assert.Equal(0, req.getDestinationsCount())
         End Sub

@@ -180,9 +180,7 @@ Public NotInheritable Class XmlDataWriter
         Dim data() As Byte = ms.ToArray
         ms.Close()
 
-        _requestBody = _requestBody.Replace(__DATA_PLACEHOLDER__, Encoding.UTF8.GetString(data))
-
-        Return _requestBody
+        Return _requestBody.Replace(__DATA_PLACEHOLDER__, Encoding.UTF8.GetString(data))
     End Function
 
     Public Overrides Sub writeVoiceRequest(ByVal msgsList As List(Of VoiceComposer), ByVal os As Stream)
@@ -661,8 +659,7 @@ Public NotInheritable Class XmlDataWriter
         Dim d() As Byte = ms.ToArray
         ms.Close()
 
-        _requestBody = _requestBody.Replace(__DATA_PLACEHOLDER__, Encoding.UTF8.GetString(d))
-        Return _requestBody
+        Return _requestBody.Replace(__DATA_PLACEHOLDER__, Encoding.UTF8.GetString(d))
     End Function
 
     Private Sub writeTemplateIdArgumentRequest(ByVal templateId As String, _

@@ -1483,8 +1483,8 @@ Namespace Compose
 
             ' The scheduled-text check and the clearing step both read the current message and
             ' flag. They must run before _message and _isPsnd are overwritten below. When no
-            ' message was set before, neither step runs, so the first call never clears
-            ' destinations.
+            ' message was set before, a first personalised text clears the destinations that
+            ' were added without values.
             If (Not String.IsNullOrEmpty(getMessage())) Then
                 ' For a scheduled message this throws before any state changes. A rejected
                 ' replacement therefore leaves the old text, the flag and the destinations as they
@@ -1496,6 +1496,8 @@ Namespace Compose
                 ' mode: with or without personalised values attached.
                 If (isPsnd And Not isPersonalised() OrElse
                         Not isPsnd And isPersonalised()) Then clearDestinations()
+            ElseIf (isPsnd) Then
+                clearDestinations()
             End If
 
             ' The text and the flag are assigned together and last. isPersonalised() and the
@@ -1666,12 +1668,12 @@ Namespace Compose
         Public Sub setMessageTypeEx(ByVal type) Implements ISMSComposer.setMessageTypeEx
             If (type Is Nothing) Then Throw New Exception("Invalid reference to message type.")
             ' Any string goes to the name overload (tested first, because IsDefined also accepts
-            ' member names). Enum values and integers go through the enum overload, and every other
-            ' type is refused.
+            ' member names). Enum values and integers of any width go through the enum overload, and
+            ' every other type is refused.
             If (TypeOf type Is String) Then
                 setMessageType(DirectCast(type, String))
-            ElseIf ([Enum].IsDefined(GetType(TextMessageType), type)) Then
-                setMessageType(DirectCast(type, TextMessageType))
+            ElseIf (IsNumeric(type) AndAlso [Enum].IsDefined(GetType(TextMessageType), CInt(type))) Then
+                setMessageType(CType(CInt(type), TextMessageType))
             Else
                 Throw New Exception("Unknown message type object.")
             End If

@@ -337,14 +337,17 @@ Namespace Request
 
             ' Progress and completion events raised during this call reach the handlers attached
             ' above.
-            Dim result As APIResponse = Me.submit()
-
-            ' Handlers are detached after the call so that repeated submits do not stack duplicate
-            ' handlers.
-            If spea IsNot Nothing AndAlso scea IsNot Nothing Then
-                RemoveHandler onSubmitProgressChanged, CType(spea, SubmitProgressEventHandler)
-                RemoveHandler onSubmitCompleted, CType(scea, SubmitCompletedEventHandler)
-            End If
+            Dim result As APIResponse
+            Try
+                result = Me.submit()
+            Finally
+                ' Handlers are detached after the call, even a failed one, so that repeated
+                ' submits do not stack duplicate handlers.
+                If spea IsNot Nothing AndAlso scea IsNot Nothing Then
+                    RemoveHandler onSubmitProgressChanged, CType(spea, SubmitProgressEventHandler)
+                    RemoveHandler onSubmitCompleted, CType(scea, SubmitCompletedEventHandler)
+                End If
+            End Try
 
             Return result
         End Function

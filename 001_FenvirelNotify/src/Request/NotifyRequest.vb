@@ -808,6 +808,7 @@ Public MustInherit Class NotifyRequest
         Dim s As Stream = _httpRequest.GetRequestStream
         s.Write(data, 0, data.Length)
         s.Flush()
+        s.Close()
     End Sub
 
     ''' <summary>

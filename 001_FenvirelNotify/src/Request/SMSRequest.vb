@@ -582,8 +582,7 @@ Namespace Request
         ''' Dispatches on the shape of the arguments. When arg2 is Nothing, arg1 must be an
         ''' AuthProfile or a String API key, and anything else raises ArgumentException. When arg2
         ''' is set, arg1 is the login and arg2 the password. A non-String arg1 becomes Nothing
-        ''' through TryCast and is then rejected as an invalid login. In this branch spea and scea
-        ''' are not passed on, so the supplied handlers are never attached.
+        ''' through TryCast and is then rejected as an invalid login.
         ''' </summary>
         <ComVisible(False)> Public Shared Function submitComposer(ByVal sc As SMSComposer, _
                 ByVal arg1 As Object, Optional ByVal arg2 As String = Nothing, _
@@ -610,7 +609,7 @@ Namespace Request
                     Throw New Exception("Invalid account login for request.")
                 End If
 
-                resp = submitComposer(sc, TryCast(arg1, String), arg2)
+                resp = submitComposer(sc, TryCast(arg1, String), arg2, spea, scea)
             End If
 
             Return resp

@@ -244,7 +244,7 @@ Namespace Response
         <System.Runtime.InteropServices.ComVisible(False)> _
         Friend Shared Function isValidDataFragment(ByVal fragment As String) As Boolean
             Dim pattern As String = "<data>(<messages>(<message>.+</message>)+</messages>)?</data>"
-            Return Regex.Match(fragment, pattern).Success()
+            Return Regex.Match(fragment, pattern, RegexOptions.Singleline).Success()
         End Function
 
         <System.Runtime.InteropServices.ComVisible(True)> _

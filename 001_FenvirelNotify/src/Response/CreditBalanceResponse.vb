@@ -58,9 +58,8 @@ Namespace Response
             Dim balanceResp As New CreditBalanceResponse()
             balanceResp._httpStatusCode = apiResp.getHTTPStatusCode()
             balanceResp._requestHandShake = apiResp.getRequestHandShake()
-            ' Convert.ToSingle parses with the current thread culture, so the decimal separator
-            ' must match it.
-            balanceResp._balance = Convert.ToSingle(DirectCast(MessageUtil.assertGetNode(creditNode, "amount", False), XmlNode).InnerText)
+            ' The amount is read with the invariant culture, whose decimal separator is a dot.
+            balanceResp._balance = Convert.ToSingle(DirectCast(MessageUtil.assertGetNode(creditNode, "amount", False), XmlNode).InnerText, Globalization.CultureInfo.InvariantCulture)
             balanceResp._currencyCode = DirectCast(MessageUtil.assertGetNode(creditNode, "currencyCode", False), XmlNode).InnerText
             balanceResp._currencyName = DirectCast(MessageUtil.assertGetNode(creditNode, "currencyName", False), XmlNode).InnerText
             ' CType from String accepts "True" or "False" in any case, and also numeric text,

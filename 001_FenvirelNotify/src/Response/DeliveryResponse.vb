@@ -36,15 +36,16 @@ Namespace Response
         End Function
 
         Private Function hasInvalidDestinations(ByVal dataFragment As String) As Boolean
-            ' No Singleline option, so the invalidDests content must have no line breaks to be
-            ' detected.
-            Return Regex.Match(dataFragment, "<invalidDests>.+</invalidDests>").Success()
+            ' Singleline lets the invalidDests content span line breaks.
+            Return Regex.Match(dataFragment, "<invalidDests>.+</invalidDests>", RegexOptions.Singleline).Success()
         End Function
 
         <System.Runtime.InteropServices.ComVisible(False)> _
         Friend Shared Shadows Function create(ByVal apiResp As APIResponse) As DeliveryResponse
             Dim dataFragment As String = apiResp.getDataFragment()
             Dim delResp As New DeliveryResponse()
+            delResp._httpStatusCode = apiResp.getHTTPStatusCode()
+            delResp._requestHandShake = apiResp.getRequestHandShake()
             ' The constructor already set an empty list, so getInvalidDestinations never returns
             ' Nothing.
             If delResp.hasInvalidDestinations(dataFragment) Then

@@ -11,7 +11,11 @@ Namespace Store
         Private _hours As Integer
 
         Public Sub New()
-            _day = _month = _year = _minutes = _hours = -1
+            _day = -1
+            _month = -1
+            _year = -1
+            _minutes = -1
+            _hours = -1
         End Sub
 
         Public Sub New(ByVal year As Integer, ByVal month As Integer, ByVal day As Integer, ByVal hours As Integer, ByVal minutes As Integer)
@@ -67,6 +71,7 @@ Namespace Store
 
         <System.Runtime.InteropServices.ComVisible(True)>
         Public Sub setDay(ByVal day As Integer)
+            validateDay(day)
             _day = day
         End Sub
 

@@ -94,10 +94,9 @@ Namespace Store
                 Dim maxLen As Integer = Convert.ToInt16(item.Value("cnum_maxlen").ToString())
                 Dim dialCode = item.Value("dialCode")
 
-                ' This pattern has no anchors, so it matches anywhere in the number, and the
-                ' matched text is what gets returned.
-                networkFilter = String.Format("(?:{0}{1})", dialCode, item.Value("networksFilter"))
-                ' Unlike the network and area filters, this pattern is anchored and checks total
+                ' This pattern is anchored, so it matches the whole number, which gets returned.
+                networkFilter = String.Format("^(?:{0}{1})$", dialCode, item.Value("networksFilter"))
+                ' Like the network and area filters, this pattern is anchored; it checks total
                 ' length. For example, dialCode "268" with lengths 8..8 gives "^268[0-9]{8,8}$".
                 phoneFilter = "^" & dialCode & "[0-9]{" & CStr(minLen) & "," & CStr(maxLen) & "}$"
 
@@ -111,7 +110,7 @@ Namespace Store
                 ' Boolean here.
                 Dim usesAreaCodes As Boolean = item.Value("usesAreaCodes")
                 If (usesAreaCodes = True) Then
-                    networkFilter = String.Format("(?:{0}{1})", dialCode, item.Value("areaCodesFilter"))
+                    networkFilter = String.Format("^(?:{0}{1})$", dialCode, item.Value("areaCodesFilter"))
 
                     matches = Regex.Matches(num, networkFilter)
                     If (matches.Count > 0) Then
@@ -175,8 +174,8 @@ Namespace Store
                 Throw New System.Exception("Invalid value for setting default dial code.")
             End If
 
-            ' Do an operation to strip out "+" or "00" from the value
-            Dim numVal As String = Regex.Replace(dialCode, "(\+)|(00)", "")
+            ' Do an operation to strip out a leading "+" or "00" from the value
+            Dim numVal As String = Regex.Replace(dialCode, "^(\+|00)", "")
             If (String.IsNullOrEmpty(numVal) = True) Then
                 Throw New System.Exception("Invalid value for setting default dial code.")
             End If

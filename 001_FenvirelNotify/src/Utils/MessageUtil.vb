@@ -284,14 +284,18 @@ Namespace Utils
             Dim buffer(4096 - 1) As Byte
             Dim buffLen As Integer = 0
             Dim stringBuilder As New StringBuilder
+            ' One decoder keeps the bytes of a character that a chunk splits for the next chunk.
+            Dim decoder As Decoder = Encoding.UTF8.GetDecoder()
+            Dim chars(Encoding.UTF8.GetMaxCharCount(buffer.Length) - 1) As Char
             ' The stream is read in 4096-byte chunks until Read returns 0.
             Do
                 buffLen = cmpStream.Read(buffer, 0, buffer.Length)
                 If (buffLen > 0) Then
                     ' Append the uncompressed bytes read to the string.
-                    stringBuilder.Append(Encoding.UTF8.GetString(buffer, 0, buffLen))
+                    stringBuilder.Append(chars, 0, decoder.GetChars(buffer, 0, buffLen, chars, 0))
                 End If
             Loop While (buffLen > 0)
+            cmpStream.Close()
 
             Return stringBuilder.ToString
         End Function

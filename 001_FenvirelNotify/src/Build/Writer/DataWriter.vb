@@ -682,12 +682,12 @@ Namespace Build.Writer
 #Region "Private / Protected - Private Instance Methods"
         ''' <summary>
         ''' Each part is the boundary line, a Content-Disposition header naming the field, a blank
-        ''' line, then the raw value. Values are not encoded here.
+        ''' line, then the raw value and a line break. Values are not encoded here.
         ''' </summary>
         Protected Overrides Sub appendKeyValueData(sb As StringBuilder, key As String, value As String)
-            sb.Append(String.Format("{0}\n", _boundary))
-            sb.Append(String.Format("Content-Disposition: form-data; name={0}\n\n", key))
-            sb.Append(String.Format("{0}", value))
+            sb.Append(String.Format("--{0}{1}", _boundary, vbCrLf))
+            sb.Append(String.Format("Content-Disposition: form-data; name=""{0}""{1}{1}", key, vbCrLf))
+            sb.Append(String.Format("{0}{1}", value, vbCrLf))
         End Sub
 #End Region
 
@@ -718,11 +718,12 @@ Namespace Build.Writer
 
         ''' <summary>
         ''' Voice bodies are built by this writer. The URL-encoded writer returns an empty string
-        ''' for them.
+        ''' for them. The body ends with the closing boundary.
         ''' </summary>
         Public Overrides Function getVoiceRequestData(vc As VoiceComposer) As String
             Dim sb As New StringBuilder
             writeVoiceMessageData(vc, sb)
+            sb.Append(String.Format("--{0}--{1}", _boundary, vbCrLf))
             Return sb.ToString()
         End Function
 #End Region
