@@ -49,8 +49,8 @@ namespace Fenvirel.xlMessenger.UI {
         /// </summary>
         internal bool authenticate() {
             validateAuthValues();
-            LoginDlg login = new LoginDlg();
-
+            // Disposed once the loop is left, by any of its returns or its break.
+            using (LoginDlg login = new LoginDlg())
             while (true) {
                 try {
                     if (login.ShowDialog() != DialogResult.OK) return false;
@@ -118,9 +118,12 @@ namespace Fenvirel.xlMessenger.UI {
                 req.setAuthPassword(password);
                 xMobileUI.setSecurityProtocol();
 
-                _authPofile = req.authenticate();
-                // Set only once authenticate returns without throwing, so a failed attempt leaves
-                // the earlier state unchanged.
+                AuthProfile profile = req.authenticate();
+                // Set only once authenticate returns without throwing and the sign-in was not
+                // cancelled meanwhile, so a failed or cancelled attempt leaves the earlier state
+                // unchanged.
+                if (worker.CancellationPending) return;
+                _authPofile = profile;
                 _authed = true;
                 Global.AuthProfile = _authPofile;
 

@@ -118,8 +118,8 @@ namespace Fenvirel.xlMessenger.UI {
             XmlDocument xDoc = new XmlDocument();
             // No resolver, so external entities and DTDs in the file are not fetched.
             xDoc.XmlResolver = null;
-            xDoc.Load(fStream);
-            fStream.Close();
+            try { xDoc.Load(fStream); }
+            finally { fStream.Close(); }
 
             XmlNode node = xDoc.SelectSingleNode(_configRoot + "/connection/domain");
             if (node == null) throw new Exception("Missing or invalid connection host configuration.");
@@ -141,8 +141,8 @@ namespace Fenvirel.xlMessenger.UI {
             // FileMode.Create replaces any existing file.
             FileStream strm = new FileStream(getConfigFileName(), FileMode.Create, FileAccess.Write);
             StreamWriter writer = new StreamWriter(strm);
-            writer.Write(xmlStr);
-            writer.Close();
+            try { writer.Write(xmlStr); }
+            finally { writer.Close(); }
         }
 
         /// <summary>

@@ -82,8 +82,8 @@ namespace Fenvirel.xlMessenger.UI
             if (String.IsNullOrEmpty(_templateId))
                 throw new Exception("Message template identifier has not been set.");
 
-            // The ID list is only checked here; the background request passes the template ID
-            // alone and never sends these IDs.
+            // The background request sends these IDs with the template ID for a destinations
+            // report.
             if (_isDestsReport)
             {
                 //Check if the identifiers of the messages to get report for, are valid.
@@ -144,6 +144,15 @@ namespace Fenvirel.xlMessenger.UI
 
             try
             {
+                if (_isDestsReport)
+                {
+                    DestinationsDeliveryRequest destsReq = new DestinationsDeliveryRequest(_authProfile);
+                    destsReq.setTemplateId(_templateId);
+                    destsReq.setDestinations(_messageIds);
+                    _messageResponse = destsReq.submit() as MessageResponse;
+                    return;
+                }
+
                 MessageDeliveryRequest deliveryReq = new MessageDeliveryRequest(_authProfile);
                 deliveryReq.setTemplateId(_templateId);
                 _messageResponse = deliveryReq.submit() as MessageResponse;

@@ -46,6 +46,14 @@ namespace Fenvirel.xlMessenger.UI
                   set { _isMessageSelect = value; }
             }
 
+            /// <summary>
+            /// Lists only messages of this category; null lists them all.
+            /// </summary>
+            internal MessageCategory? Category
+            {
+                  set { _category = value; }
+            }
+
             internal bool CanForwardMessage
             {
                   // This is always the inverse of IsMessageSelect, so forward mode is whatever

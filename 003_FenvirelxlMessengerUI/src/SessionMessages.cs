@@ -59,20 +59,23 @@ namespace Fenvirel.xlMessenger.UI
                 return;
             }
 
-            SelectSessionMessageDlg dlg = new SelectSessionMessageDlg();
-            dlg.Messages = _messages;
-            // False opens the dialog for browsing and forwarding; getMessage sets true to pick one
-            // for reuse.
-            dlg.IsMessageSelect = false;
-
-            if (dlg.ShowDialog() == DialogResult.OK)
+            using (SelectSessionMessageDlg dlg = new SelectSessionMessageDlg())
             {
-                if (dlg.CanForwardMessage)
+                dlg.Messages = _messages;
+                // False opens the dialog for browsing and forwarding; getMessage sets true to pick one
+                // for reuse. Browsing lists every category.
+                dlg.IsMessageSelect = false;
+                dlg.Category = null;
+
+                if (dlg.ShowDialog() == DialogResult.OK)
                 {
-                    // Raised only after OK with forwarding allowed; with no subscribers the chosen
-                    // message is dropped.
-                    if (SessionMessages.onForwardSessionMessage != null)
-                        SessionMessages.onForwardSessionMessage(new ForwardSessionMessageEventArgs(dlg.SelectedMessage));
+                    if (dlg.CanForwardMessage)
+                    {
+                        // Raised only after OK with forwarding allowed; with no subscribers the chosen
+                        // message is dropped.
+                        if (SessionMessages.onForwardSessionMessage != null)
+                            SessionMessages.onForwardSessionMessage(new ForwardSessionMessageEventArgs(dlg.SelectedMessage));
+                    }
                 }
             }
         }
@@ -99,14 +102,18 @@ namespace Fenvirel.xlMessenger.UI
                 return null;
             }
 
-            SelectSessionMessageDlg dlg = new SelectSessionMessageDlg();
-            dlg.Messages = _messages;
-            dlg.IsMessageSelect = true;
+            using (SelectSessionMessageDlg dlg = new SelectSessionMessageDlg())
+            {
+                dlg.Messages = _messages;
+                dlg.IsMessageSelect = true;
+                // Only messages of the asked category are offered.
+                dlg.Category = category;
 
-            if (dlg.ShowDialog() != DialogResult.OK)
-                return null;
+                if (dlg.ShowDialog() != DialogResult.OK)
+                    return null;
 
-            return dlg.SelectedMessage;
+                return dlg.SelectedMessage;
+            }
         }
 
         private static void notifyNoneSessionMessages()

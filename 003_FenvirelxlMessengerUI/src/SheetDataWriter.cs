@@ -124,10 +124,11 @@ namespace Fenvirel.xlMessenger.UI
 
                 if (msgRept.isDeliveryReport())
                 {
-                    // A missing date leaves its cell empty without advancing the column, so a
-                    // report date with no submit date lands under Submit Date.
+                    // A missing date leaves its cell empty and the column still advances, so a
+                    // report date with no submit date stays under Report Date.
                     if (dest.getSubmitDateTime() != null)
-                        data[rowId, colId++] = dest.getSubmitDateTime().Value.ToString();
+                        data[rowId, colId] = dest.getSubmitDateTime().Value.ToString();
+                    colId++;
 
                     if (dest.getDeliveryReportDateTime() != null)
                         data[rowId, colId++] = dest.getDeliveryReportDateTime().Value.ToString();

@@ -20,11 +20,17 @@ namespace Fenvirel.xlMessenger.Tests
             using (Host host = new Host(signIn: true))
             {
                 Fill(host, new[] { "26876123456" }, new[] { "26871234567" }, new[] { "78123456" }, new[] { "447700900123" });
-                host.Excel.InputBoxHandler = (prompt, title) => "$A$1:$A$4";
+                // A single empty cell first: it adds nothing.
+                int asked = 0;
+                host.Excel.InputBoxHandler = (prompt, title) => asked++ == 0 ? "$B$1" : "$A$1:$A$4";
 
                 Run(() => Open(host, "btnSendSMS"),
                     Later("SendSMSDlg", null, "btnSend"), Box("Invalid message text."),
-                    Later("SendSMSDlg", f => Get<TextBox>(f, "txtMessage").Text = "Hello", "btnSend"), Box("There are no destinations"),
+                    Later("SendSMSDlg", f =>
+                    {
+                        Get<TextBox>(f, "txtMessage").Text = "Hello";
+                        Get<Button>(f, "btnAddDests").PerformClick();
+                    }, "btnSend"), Box("There are no destinations"),
                     Later("SendSMSDlg", null, "btnAddDests"), Box("447700900123: Invalid or network route not permitted"),
                     Later("SendSMSDlg", f => Assert.Equal(3, Get<ListView>(f, "lvDests").Items.Count), "btnSend"));
 

@@ -409,14 +409,14 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                     {
                         object valuesObj = sheet.get_Range(selectionAreas[i]).Value2;
 
-                        // A single-cell area gives a scalar Value2. A larger area gives a
-                        // two-dimensional array with 1-based bounds.
+                        // A single-cell area gives a scalar Value2, or null when the cell is
+                        // empty. A larger area gives a two-dimensional array with 1-based bounds.
                         if (!(valuesObj is Array) && valuesObj != null)
                         {
                             readSingleColumnSelection(valuesObj, request, lvDests);
                             xMobileUI.updateProgressStep(progress, 100);
                         }
-                        else
+                        else if (valuesObj != null)
                         {
                             readMultiColumnSelection(valuesObj as Array, request, lvDests, progress);
                         }
@@ -494,8 +494,8 @@ namespace Fenvirel.xlMessenger.UI.Messaging
             {
                 for (int i = 0; i < numbers.Count; i++)
                 {
-                    // Numbers that fail validation are dropped here and are not recorded as
-                    // rejected.
+                    // Numbers that fail validation are recorded as rejected, as invalid phone
+                    // numbers.
                     if (PhoneUtil.isValidPhoneNumber(numbers[i]))
                     {
                         string phone = numbers[i];
@@ -542,6 +542,10 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                         {
                             addRejected(phone, getNumberAddInfoRemark(addInfo));
                         }
+                    }
+                    else
+                    {
+                        addRejected(numbers[i]);
                     }
                 }
             }

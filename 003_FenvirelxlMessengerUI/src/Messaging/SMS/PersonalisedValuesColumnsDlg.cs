@@ -189,16 +189,18 @@ namespace Fenvirel.xlMessenger.UI.Messaging.SMS
         {
             try
             {
-                PersonalisedValuesOptionsDlg dlgOptions = new PersonalisedValuesOptionsDlg();
-                dlgOptions.setVariables(_variables);
-
-                // Options are taken only when that dialog returns OK, so a cancel keeps the
-                // earlier settings.
-                if (dlgOptions.ShowDialog() == DialogResult.OK)
+                using (PersonalisedValuesOptionsDlg dlgOptions = new PersonalisedValuesOptionsDlg())
                 {
-                    this._missingReplacements = dlgOptions.getMissingValuesReplacements();
-                    this._exlusionRows = dlgOptions.getExclusionRows();
-                    this._ignoreMissing = dlgOptions.ignoreMissing();
+                    dlgOptions.setVariables(_variables);
+
+                    // Options are taken only when that dialog returns OK, so a cancel keeps the
+                    // earlier settings.
+                    if (dlgOptions.ShowDialog() == DialogResult.OK)
+                    {
+                        this._missingReplacements = dlgOptions.getMissingValuesReplacements();
+                        this._exlusionRows = dlgOptions.getExclusionRows();
+                        this._ignoreMissing = dlgOptions.ignoreMissing();
+                    }
                 }
             }
             catch (Exception ex)
