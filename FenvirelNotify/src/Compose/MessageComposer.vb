@@ -354,18 +354,19 @@ Namespace Compose
             '
             Dim nc As ComposerDestination = createComposerDestination(phoneNum, messageId, mode, data, True)
 
-            Dim cf As String() = formatPhoneNumber(phoneNum)
-            Dim msisdn As String = Nothing
-            ' When the number cannot be formatted the destination is added with a Nothing msisdn.
-            If cf IsNot Nothing Then
-                msisdn = cf(1)
+            Dim cpfx As String() = formatPhoneNumber(phoneNum)
+            Dim countryCode As String = Nothing
+            ' When the number cannot be formatted the destination is added with a Nothing country
+            ' code.
+            If cpfx IsNot Nothing Then
+                countryCode = cpfx(1)
             End If
 
             '
             'Remove the old composer destination object and add the new one
             '
             removeDestination(cs)
-            addDestination(nc, msisdn)
+            addDestination(nc, countryCode)
         End Sub
 
         '
@@ -451,13 +452,13 @@ Namespace Compose
 
                 Dim cs As ComposerDestination = mc.createComposerDestination(phoneNumber, messageId, mode, dData, True)
 
-                Dim cf As String() = mc.formatPhoneNumber(phoneNumber)
-                Dim msisdn As String = Nothing
-                If cf IsNot Nothing Then
-                    msisdn = cf(1)
+                Dim cpfx As String() = mc.formatPhoneNumber(phoneNumber)
+                Dim countryCode As String = Nothing
+                If cpfx IsNot Nothing Then
+                    countryCode = cpfx(1)
                 End If
 
-                mc.addDestination(cs, msisdn)
+                mc.addDestination(cs, countryCode)
                 ' Counts every item read, so three items in data return 3.
                 destCount += 1
                 destination = reader.getNextItem()
@@ -577,10 +578,10 @@ Namespace Compose
             End If
 
             Dim cpfx As String() = formatPhoneNumber(phoneNumber, True)
-            Dim cf As String = cpfx(0)
-            ' Index 0 is the formatted key used for lookups, and index 1 is the msisdn passed to
-            ' addDestination.
-            Dim formattedPhn As String = cpfx(1)
+            Dim fmtPhn As String = cpfx(0)
+            ' Index 0 is the formatted key used for lookups, and index 1 is the country code passed
+            ' to addDestination.
+            Dim countryCode As String = cpfx(1)
 
             If messageIdExists(messageId) Then
                 '
@@ -588,14 +589,14 @@ Namespace Compose
                 'updating in the list
                 '
                 Dim cs As ComposerDestination = getComposerDestinationById(messageId)
-                Return updateDestination(cs, cf)
+                Return updateDestination(cs, fmtPhn)
             Else
                 '
                 'Add a new composer destination object with an update type
                 '
                 Dim mode As DestinationMode = DestinationMode.DM_UPDATE
-                Dim nc As ComposerDestination = createComposerDestination(cf, messageId, mode, Nothing, True)
-                addDestination(nc, formattedPhn)
+                Dim nc As ComposerDestination = createComposerDestination(fmtPhn, messageId, mode, Nothing, True)
+                addDestination(nc, countryCode)
                 Return True
             End If
         End Function

@@ -646,8 +646,8 @@ Namespace Compose
         ''' </remarks>
         <ComVisible(False)>
         Public Overrides Function addDestination(ByVal phoneNumber As String, ByVal throwEx As Boolean) As NumberAddInfo
-            Dim msg As String = Nothing
-            Return addDestination(phoneNumber, throwEx, msg)
+            Dim messageId As String = Nothing
+            Return addDestination(phoneNumber, throwEx, messageId)
         End Function
 
         ''' <summary>

@@ -231,10 +231,10 @@ Namespace Utils
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Function messageTypeToStr(ByVal type As Enums.TextMessageType) As String
-            Dim mint As Integer = Convert.ToInt32(type)
+            Dim typeId As Integer = Convert.ToInt32(type)
             Dim types As List(Of Dictionary(Of String, String)) = MessageUtil.getMessageTypes()
             For Each td As Dictionary(Of String, String) In types
-                If (Convert.ToInt32(td("id")) = mint) Then
+                If (Convert.ToInt32(td("id")) = typeId) Then
 
                     Return td("label").ToString()
                 End If
