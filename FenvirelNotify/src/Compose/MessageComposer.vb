@@ -635,11 +635,9 @@ Namespace Compose
 
             ' Each key holds the whole formatted array for its number, not just the formatted
             ' string.
-            Dim nParams As New Dictionary(Of String, Object)() From {
+            Return New Dictionary(Of String, Object)() From {
                         {"pre", pcpfx}, {"new", ncpfx}
                     }
-
-            Return nParams
 
         End Function
 

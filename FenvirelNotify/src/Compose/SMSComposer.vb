@@ -335,9 +335,8 @@ Namespace Compose
             ' The count is in .NET characters (UTF-16 code units) of the text as given. Variables
             ' are not replaced first, so a personalised text is counted with its "{$Name}" tokens
             ' rather than the final values.
-            Dim curLen As Integer = msg.Length
             Dim defLen As Integer = singleLen
-            Dim msgLeft As Integer = curLen
+            Dim msgLeft As Integer = msg.Length
             Dim msgCount As Integer = 1
 
             ' A text that fits in a single part is counted against singleLen. Once it is longer,
@@ -1054,7 +1053,6 @@ Namespace Compose
             Dim category As Object = MessageUtil.getMessageCategoryLabel(MessageCategory.MC_SMS)
             If (sendersMap Is Nothing OrElse sendersMap.Count = 0) Then Return Nothing
             If (Not sendersMap.ContainsKey(category)) Then Return Nothing
-            Dim entries As Dictionary(Of String, Dictionary(Of String, Object)) = sendersMap.Item(category)
             Return extractSenderIds(sendersMap.Item(category))
         End Function
 

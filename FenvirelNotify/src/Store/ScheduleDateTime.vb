@@ -31,8 +31,7 @@ Namespace Store
 
         <System.Runtime.InteropServices.ComVisible(False)>
         Public Shared Function create(ByVal year As Integer, ByVal month As Integer, ByVal day As Integer, ByVal hours As Integer, ByVal minutes As Integer) As ScheduleDateTime
-            Dim sdt As New ScheduleDateTime(year, month, day, hours, minutes)
-            Return sdt
+            Return New ScheduleDateTime(year, month, day, hours, minutes)
         End Function
 
         <System.Runtime.InteropServices.ComVisible(True)>

@@ -68,15 +68,14 @@ Namespace Store
             Dim networkFilter As String
             Dim phoneFilter As String
 
-            Dim defRoute = _defRoute
             ' A number whose length falls inside the default route's minNumLen..maxNumLen range is
             ' treated as national, so the default dial code is put in front of it.
-            If (Me.isNationalPhoneNumber(num, defRoute) = True) Then
+            If (Me.isNationalPhoneNumber(num, _defRoute) = True) Then
 
                 ' The dial code falls back to the default route's dial code and is then kept in
                 ' _defDialCode for later calls.
                 If (String.IsNullOrEmpty(_defDialCode) = True) Then
-                    Me.setDefaultDialCodeCopy(defRoute)
+                    Me.setDefaultDialCodeCopy(_defRoute)
                 End If
 
                 ' Parsing through Integer drops any leading zeros before prefixing. For example,

@@ -155,7 +155,6 @@ Namespace Utils
 
         Private Shared Function extractTimeZones(ByVal dataNode As XmlNode) As Dictionary(Of String, List(Of String()))
             Dim nodes As XmlNodeList = CType(assertGetNode(dataNode, "timeZones/region", True), XmlNodeList)
-            Dim cityInfo As New Dictionary(Of String, List(Of String()))
             Dim zones As New Dictionary(Of String, List(Of String()))
             Dim regionName As String
             Dim citiesInfo As List(Of String())
@@ -166,12 +165,9 @@ Namespace Utils
                 regionName = regionNode.Attributes("name").Value
                 citiesInfo = New List(Of String())
                 For Each cityNode As XmlNode In CType(assertGetNode(regionNode, "city", True), XmlNodeList)
-                    Dim properties As New Dictionary(Of String, String)
                     Dim cityInfoArr(1) As String
                     cityInfoArr(0) = cityNode.InnerText
                     cityInfoArr(1) = cityNode.Attributes("offset").Value
-                    properties.Add("city", cityNode.InnerText)
-                    properties.Add("offset", cityNode.Attributes("offset").Value)
 
                     citiesInfo.Add(cityInfoArr)
                 Next
