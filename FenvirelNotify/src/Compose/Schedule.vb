@@ -113,7 +113,7 @@ Namespace Compose
                 If regionKeyVal.Key.ToLower() = region.ToLower() Then
                     Dim cities As List(Of String()) = regionKeyVal.Value
                     For Each cityArray As String() In cities
-                        If cityArray(0).ToString().ToLower() = city.ToLower() Then
+                        If cityArray(0).ToLower() = city.ToLower() Then
                             ' The offset is stored only on a match and the date only after the
                             ' search succeeds, so a failed lookup leaves the previous schedule
                             ' untouched.

@@ -210,7 +210,7 @@ Namespace Store
             Dim countries As New List(Of String())
             For Each route As KeyValuePair(Of String, Dictionary(Of String, String)) In _routeFilters
                 Dim countryData As Dictionary(Of String, String) = route.Value
-                Dim countryCode As String = route.Key.ToString()
+                Dim countryCode As String = route.Key
                 Dim countryName As String = countryData("countryName")
                 Dim dialCode As String = countryData("dialCode")
 
@@ -268,7 +268,7 @@ Namespace Store
             ' NullReferenceException when InnerText is accessed.
             Dim userNode As XmlNode = dataNode.SelectSingleNode("settings/user")
 
-            userInfo._timeZone = Convert.ToString(userNode.SelectSingleNode("timeZone").InnerText)
+            userInfo._timeZone = userNode.SelectSingleNode("timeZone").InnerText
             ' The integer is cast to the enum without checking that it names a defined member.
             userInfo._defTextMessageType = Convert.ToInt32(userNode.SelectSingleNode("messageType").InnerText)
 

@@ -211,7 +211,7 @@ Namespace Utils
             For Each td As Dictionary(Of String, String) In types
                 ' Labels are compared without regard to letter case. This depends on
                 ' extractGeneralData having loaded the types.
-                If (td("label").ToString.ToLower() = type.ToLower) Then
+                If (td("label").ToLower() = type.ToLower) Then
                     Return Convert.ToInt32(td("id"))
                 End If
             Next
