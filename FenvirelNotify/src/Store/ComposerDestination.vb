@@ -1,7 +1,6 @@
 Imports Fenvirel.Notify.Enums
 Imports Fenvirel.Notify.Utils.MessageUtil
 Imports Fenvirel.Notify.Collections
-Imports Fenvirel.Notify.Auxillary
 
 Namespace Store
 

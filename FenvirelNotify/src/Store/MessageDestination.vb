@@ -1,6 +1,5 @@
 Imports Fenvirel.Notify.Enums
 Imports Fenvirel.Notify.Collections
-Imports Fenvirel.Notify.Auxillary
 Imports Fenvirel.Notify.Utils.MessageUtil
 
 Namespace Store

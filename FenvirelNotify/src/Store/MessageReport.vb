@@ -1,7 +1,6 @@
 Imports Fenvirel.Notify.Enums
 Imports Fenvirel.Notify.Collections
 Imports Fenvirel.Notify.Store
-Imports Fenvirel.Notify.Auxillary
 
 Namespace Store
 
