@@ -38,7 +38,7 @@ Namespace Compose
 #Region " Scheduling Date Time Methods "
 
         '
-        'Verify that the schedule value is either an object or a string value
+        'Verify that the schedule date and time has a value
         '
         Private Sub validateScheduling(dateTime As System.Nullable(Of DateTime))
             If Not dateTime.HasValue Then
