@@ -16,7 +16,6 @@ Public Class MessageComposerList
     Private _containerList As List(Of MessageComposer)
 
     Sub New()
-        _containerList = Nothing
         _containerList = New List(Of MessageComposer)
     End Sub
 

@@ -15,7 +15,6 @@ Public Class MessageDestinationsList
     Private _destinations As List(Of MessageDestination)
 
     Sub New()
-        _destinations = Nothing
         _destinations = New List(Of MessageDestination)
     End Sub
 

@@ -57,7 +57,6 @@ Namespace Compose
             _scheduler = New Schedule()
             _isScheduled = False
             _templateId = Nothing
-            _sender = Nothing
         End Sub
 
         '
@@ -69,7 +68,6 @@ Namespace Compose
             _scheduler = New Schedule()
             _isScheduled = False
             _templateId = Nothing
-            _sender = Nothing
         End Sub
 
 #End Region
