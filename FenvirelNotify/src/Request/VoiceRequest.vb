@@ -212,9 +212,9 @@ Namespace Request
             ' Auth details are pulled from the profile before the model is read, so the branch
             ' below sees the profile's values.
             pullAuthInfoFromProfile()
-            ' Branches are checked in order: model value 1 with the key, then a stored profile,
+            ' Branches are checked in order: API_KEY with the key, then a stored profile,
             ' then login and password.
-            If getAuthModel = 1 Then
+            If getAuthModel = AuthModel.API_KEY Then
                 Return submitComposer(vc, getAuthApiKey, spea, scea)
             ElseIf Not _authProfile Is Nothing Then
                 Return submitComposer(vc, _authProfile, spea, scea)
