@@ -22,7 +22,6 @@ Namespace Build
             If msgsList Is Nothing Then Throw New Exception("Invalid reference to messages list for writing voice message data.")
             If msgsList.Count <> 1 Then Throw New Exception("There must be only one message object for writing key/value message data.")
 
-            Dim vmc As VoiceComposer = msgsList(0)
             Dim sb As StringBuilder = New StringBuilder()
             writeDataRequestData(sb.ToString(), os)
         End Sub

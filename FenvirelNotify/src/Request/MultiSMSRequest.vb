@@ -51,8 +51,7 @@ Namespace Request
         End Function
 
         Public Overrides Function submit() As APIResponse
-            Dim resource As String = SMSRequest.getBaseResource()
-            setRequestResource(resource)
+            setRequestResource(SMSRequest.getBaseResource())
             ' Uses the same base resource as SMSRequest, but sends the body as compressed XML.
             setRequestContentType(DataContentType.DCT_GZBIN_XML)
             initHttpRequest()

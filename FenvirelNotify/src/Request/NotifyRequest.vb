@@ -373,10 +373,7 @@ Public MustInherit Class NotifyRequest
         End If
 
         ' Append target version to URL
-        Dim requestURL As String = String.Format("{0}://{1}:{2}/v{3}/{4}", url, _gHost, port, __TARGET_API_VERSION__, _requestResource)
-
-        ' Return requestURL
-        Return requestURL
+        Return String.Format("{0}://{1}:{2}/v{3}/{4}", url, _gHost, port, __TARGET_API_VERSION__, _requestResource)
     End Function
 
     ''' <summary>

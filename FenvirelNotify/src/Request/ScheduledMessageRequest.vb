@@ -197,8 +197,7 @@ Public NotInheritable Class ScheduledMessageRequest
 
     Private Function loadScheduled() As MessageComposerList
 
-        Dim rsrc As String = String.Format("{0}/load", _baseResource)
-        setRequestResource(rsrc)
+        setRequestResource(String.Format("{0}/load", _baseResource))
         setResponseContentType(DataContentType.DCT_GZBIN_XML)
 
         initHttpRequest()

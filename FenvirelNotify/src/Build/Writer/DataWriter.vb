@@ -216,7 +216,6 @@ Namespace Build.Writer
         Protected Sub writeRequestData(strData As String, os As Stream)
             'Write the request parameters to the output stream...
             Dim buffer As Byte() = Encoding.UTF8.GetBytes(strData)
-            Dim length As Integer = buffer.Length
             os.Write(buffer, 0, buffer.Length)
             os.Flush()
         End Sub
