@@ -72,13 +72,13 @@ Public NotInheritable Class ScheduledMessageRequest
         xmlDoc.XmlResolver = Nothing
         xmlDoc.LoadXml(dataFragment)
 
-        Dim N As XmlNodeList = xmlDoc.SelectNodes("data/messages/message")
-        If N Is Nothing Then Return Nothing
+        Dim msgNodes As XmlNodeList = xmlDoc.SelectNodes("data/messages/message")
+        If msgNodes Is Nothing Then Return Nothing
 
         ' SelectNodes gives an empty list when nothing matches, so with no message nodes the loop
         ' is skipped and Nothing is returned, never an empty list.
         Dim mcl As MessageComposerList = Nothing
-        For Each nd As XmlNode In N
+        For Each nd As XmlNode In msgNodes
             Dim msgComposer As Composer = Nothing
 
             Dim cnd As XmlNode = nd.SelectSingleNode("category")

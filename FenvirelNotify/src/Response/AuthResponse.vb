@@ -32,10 +32,10 @@ Namespace Response
             ' The profile is filled only when one is given and the fragment is non-empty.
             ' Otherwise it stays unauthenticated.
             If Not auth._authProfile Is Nothing Then
-                Dim newData As String = DirectCast(data(0), APIResponse).getDataFragment()
-                If Not String.IsNullOrEmpty(newData) Then
+                Dim dataFragment As String = DirectCast(data(0), APIResponse).getDataFragment()
+                If Not String.IsNullOrEmpty(dataFragment) Then
                     Dim xmlDoc As New XmlDocument()
-                    xmlDoc.LoadXml(newData)
+                    xmlDoc.LoadXml(dataFragment)
                     Dim node As XmlNode = xmlDoc.SelectSingleNode("data")
                     ' This is the call that marks the profile authenticated, which submitComposer
                     ' requires.

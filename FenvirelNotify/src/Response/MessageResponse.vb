@@ -71,7 +71,7 @@ Namespace Response
         End Function
 
         <System.Runtime.InteropServices.ComVisible(False)> _
-        Private Shared Function createMessageResponse( _
+        Private Shared Function createMessageReport( _
                                                         ByVal validation As MessageValidation, _
                                                         ByVal templateId As String, _
                                                         ByVal destinations As List(Of Object())) As MessageReport
