@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports Fenvirel.Notify.Compose
 Imports Fenvirel.Notify.Enums
-Imports Fenvirel.Notify.Communication
 Imports Fenvirel.Notify.Response
 
 Namespace Request
