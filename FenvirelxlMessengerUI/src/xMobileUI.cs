@@ -62,7 +62,6 @@ namespace Fenvirel.xlMessenger.UI
         #region APP DATA DIRECTORY
         internal static string getAppDataDirectory()
         {
-            Assembly asm = Assembly.GetExecutingAssembly();
             return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
         }
         #endregion

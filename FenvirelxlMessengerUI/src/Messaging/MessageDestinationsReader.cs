@@ -195,7 +195,6 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                 if (_readFromSheet)
                 {
                     ExcelApi.Application excelApp = args[1] as ExcelApi.Application;
-                    ExcelApi.Worksheet sheet = ( (ExcelApi.Worksheet)excelApp.ActiveSheet );
 
                     if (!_readCustomColumns)
                     {
