@@ -27,8 +27,6 @@ namespace Fenvirel.xlMessenger.UI
         private static NetOffice.ExcelApi.Application _excelApp;
         private List<string> sheetCols;
         private Authentication _auth;
-
-        private const int __TLS12_PROTOCOL__ = 3072;
         #endregion
 
         #region CONSTANTS
