@@ -112,7 +112,7 @@ namespace Fenvirel.xlMessenger.UI {
                 req.setHostEx(_host);
                 // Any scheme other than HTTPS, compared case-insensitively, gives a plain
                 // connection.
-                req.useSecureConnectionEx(_scheme.ToLower() == ConnectionSettings._PTCL_HTTPS_.ToLower(), Convert.ToInt32(_port));
+                req.useSecureConnectionEx(_scheme.ToLower() == ConnectionSettings._PTCL_HTTPS_.ToLower(), _port);
                 req.setAuthModel(AuthModel.PORTAL_PASS);
                 req.setAuthLogin(login);
                 req.setAuthPassword(password);

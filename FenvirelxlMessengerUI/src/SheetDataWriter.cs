@@ -137,7 +137,7 @@ namespace Fenvirel.xlMessenger.UI
                 // Percentage of rows built so far, e.g. row 3 of 12 gives 25; the division never
                 // sees zero because the loop runs only when there is at least one destination.
                 xMobileUI.updateProgressStep(progress,
-                        Convert.ToInt32(rowId * 100 / msgRept.getDestinationsCount()));
+                        rowId * 100 / msgRept.getDestinationsCount());
             }
 
             return data;

@@ -240,7 +240,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
             {
                 // Integer division gives whole percentages. For example, with 3 entries, step 1
                 // reports 33 and step 3 reports 100.
-                int progressVal = Convert.ToInt32(((i * 100) / _customDestsList.Count));
+                int progressVal = (i * 100) / _customDestsList.Count;
                 
                 xMobileUI.updateProgressStep(progress, progressVal);
                 addDestination(lvDests, request, _customDestsList[i - 1]);
@@ -261,7 +261,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
 
             for (int row = 1; row <= lastRow; row++)
             {
-                xMobileUI.updateProgressStep(progress, Convert.ToInt32(((row * 100) / lastRow)));
+                xMobileUI.updateProgressStep(progress, (row * 100) / lastRow);
 
                 bool isLast = false;
 
@@ -468,7 +468,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
 
                 // Progress advances once per row. For example, with 4 rows, row 1 reports 25 and
                 // row 4 reports 100.
-                int percent = Convert.ToInt32((i * 100) / rows);
+                int percent = (i * 100) / rows;
                 xMobileUI.updateProgressStep(progress, percent);
             }
         }
