@@ -164,7 +164,7 @@ namespace Fenvirel.xlMessenger.UI {
                     String protocol = (capture.IsHttpsSuccessful) ? _PTCL_HTTPS_ : _PTCL_HTTP_;
                     // The port follows the scheme that succeeded in the capture dialog: 443 for
                     // HTTPS, 80 otherwise.
-                    int port = (capture.IsHttpsSuccessful) ? 443 : 80;
+                    int port = (capture.IsHttpsSuccessful) ? DEF_HTTPS_PORT : DEF_HTTP_PORT;
                     writeConfigSettings(host, protocol, port);
                     return true;
                 }
