@@ -69,28 +69,28 @@ namespace Fenvirel.xlMessenger.UI
             if (String.IsNullOrEmpty(columnName)) throw new ArgumentNullException("columnName");
 
             columnName = columnName.ToUpperInvariant();
-            char[] charr = columnName.ToUpper().ToCharArray();
-            int lenn = charr.Length;
+            char[] chars = columnName.ToUpper().ToCharArray();
+            int length = chars.Length;
             // Bijective base 26 with A=1: "AB" is 26*1 + 2 = 28, and "ABC" is 676*1 + "BC" (55) =
             // 731.
-            return (int)Math.Pow(26, (lenn - 1)) * (Convert.ToInt32(charr[0]) - 64)
-                + (lenn > 2 ? (columnNameToNumber(columnName.Substring(1, columnName.Length - 1))) : (lenn == 2 ? (Convert.ToInt32(charr[lenn - 1]) - 64) : 0));
+            return (int)Math.Pow(26, (length - 1)) * (Convert.ToInt32(chars[0]) - 64)
+                + (length > 2 ? (columnNameToNumber(columnName.Substring(1, columnName.Length - 1))) : (length == 2 ? (Convert.ToInt32(chars[length - 1]) - 64) : 0));
         }
 
         internal static string columnNumberToName(int col_num)
         {
             StringBuilder _sb = new StringBuilder();
-            int _a = 0;
+            int _shorterCount = 0;
             // The start index is the number of letters minus one, taken from the count of names up
             // to each length; 28 gives two letters.
             for (int i = (int)((Math.Log((Double)(25 * (col_num + 1))) / Math.Log(26))) - 1; i >= 0; i--)
             {
-                _a = (int)(((Math.Pow(26, (i + 1)) - 1) / 25) - 1);
-                // _a counts the columns whose names are shorter than i+1 letters, so 28 > 26
-                // yields "A", then "B".
-                if (col_num > _a)
+                _shorterCount = (int)(((Math.Pow(26, (i + 1)) - 1) / 25) - 1);
+                // _shorterCount counts the columns whose names are shorter than i+1 letters, so
+                // 28 > 26 yields "A", then "B".
+                if (col_num > _shorterCount)
                 {
-                    _sb.Append(Convert.ToChar((int)((col_num - _a - 1) / Math.Pow(26, i) % 26 + 65)));
+                    _sb.Append(Convert.ToChar((int)((col_num - _shorterCount - 1) / Math.Pow(26, i) % 26 + 65)));
                 }
             }
             return _sb.ToString();
