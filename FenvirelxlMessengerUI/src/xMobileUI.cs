@@ -209,7 +209,7 @@ namespace Fenvirel.xlMessenger.UI
                 ScheduledMessageRequest scheduleReq = new ScheduledMessageRequest(Global.AuthProfile);
                 MessageCategory category = MessageCategory.MC_SMS;
 
-                if (dtFrom.HasValue && dtFrom.HasValue && dtTo.HasValue && dtTo.HasValue)
+                if (dtFrom.HasValue && dtTo.HasValue)
                     args[1] = scheduleReq.loadMessages(category, dtFrom.Value, dtTo.Value);
                 else
                     args[1] = scheduleReq.loadMessages(category);
