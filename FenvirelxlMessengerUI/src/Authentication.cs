@@ -16,7 +16,7 @@ namespace Fenvirel.xlMessenger.UI {
         private String _host;
         private int _port;
         private bool _authed;
-        private AuthProfile _authPofile;
+        private AuthProfile _authProfile;
         private AsyncWorker _asyncWorker;
 
         internal Authentication() {
@@ -123,9 +123,9 @@ namespace Fenvirel.xlMessenger.UI {
                 // cancelled meanwhile, so a failed or cancelled attempt leaves the earlier state
                 // unchanged.
                 if (worker.CancellationPending) return;
-                _authPofile = profile;
+                _authProfile = profile;
                 _authed = true;
-                Global.AuthProfile = _authPofile;
+                Global.AuthProfile = _authProfile;
 
                 Thread.Sleep(800);
             }
@@ -157,13 +157,13 @@ namespace Fenvirel.xlMessenger.UI {
             worker.Progress.Close();
         }
 
-        internal AuthProfile getAuthProfile() { return _authPofile; }
+        internal AuthProfile getAuthProfile() { return _authProfile; }
 
         /// <summary>
         /// Signs out locally by dropping the profile; nothing is sent to the server.
         /// </summary>
         internal void terminate() {
-            _authPofile = null;
+            _authProfile = null;
             _authed = false;
             Global.AuthProfile = null;
         }

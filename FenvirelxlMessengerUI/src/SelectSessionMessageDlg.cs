@@ -125,9 +125,9 @@ namespace Fenvirel.xlMessenger.UI
                         throw new Exception("Session messages data has not been set.");
                   }
 
-                  foreach(SessionMessage mesage in _messages)
+                  foreach(SessionMessage message in _messages)
                   {
-                        MessageCategory category = mesage.Composer.getCategory();
+                        MessageCategory category = message.Composer.getCategory();
                         if (_category.HasValue && _category != category)
                               continue;
 
@@ -142,17 +142,17 @@ namespace Fenvirel.xlMessenger.UI
                         string senderId = "N/A";
                         if (category == MessageCategory.MC_SMS)
                         {
-                              msgType = getSMSTypeLabel((mesage.Composer as SMSComposer).getMessageType());
-                              senderId = (mesage.Composer as SMSComposer).getSender();
+                              msgType = getSMSTypeLabel((message.Composer as SMSComposer).getMessageType());
+                              senderId = (message.Composer as SMSComposer).getSender();
                         }
 
                         item.SubItems.Add(msgType);
                         item.SubItems.Add(senderId);
 
-                        item.SubItems.Add(mesage.SubmitDateTime.ToString());
+                        item.SubItems.Add(message.SubmitDateTime.ToString());
 
                         // The selection handlers read the message back from Tag.
-                        item.Tag = mesage;
+                        item.Tag = message;
 
                         lvSessionMessages.Items.Add(item);
                   }

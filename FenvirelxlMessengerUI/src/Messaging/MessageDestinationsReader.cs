@@ -31,7 +31,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
         private List<string[]> _rejected;
         private int _addedCount;
         private ExcelApi.Range _selectionRange;
-        private AsyncWorker _asyncWorkder;
+        private AsyncWorker _asyncWorker;
 
         public MessageDestinationsReader()
         {
@@ -124,16 +124,16 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                 _readFromSheet = false;
             }
 
-            _asyncWorkder = new AsyncWorker();
-            _asyncWorkder.WorkerSupportsCancellation = true;
+            _asyncWorker = new AsyncWorker();
+            _asyncWorker.WorkerSupportsCancellation = true;
 
-            _asyncWorkder.DoWork += new System.ComponentModel.DoWorkEventHandler(asyncWorker_DoWork);
-            _asyncWorkder.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(asyncWorker_RunCompleted);
+            _asyncWorker.DoWork += new System.ComponentModel.DoWorkEventHandler(asyncWorker_DoWork);
+            _asyncWorker.RunWorkerCompleted += new System.ComponentModel.RunWorkerCompletedEventHandler(asyncWorker_RunCompleted);
 
-            _asyncWorkder.Progress.Style = ProgressBarStyle.Blocks;
-            _asyncWorkder.Progress.AllowCancel = false;
-            _asyncWorkder.Progress.Title = String.Format("Message Destinations -{0}", xMobileUI.getAppName());
-            _asyncWorkder.Progress.ProgressText = "Reading message destinations...";
+            _asyncWorker.Progress.Style = ProgressBarStyle.Blocks;
+            _asyncWorker.Progress.AllowCancel = false;
+            _asyncWorker.Progress.Title = String.Format("Message Destinations -{0}", xMobileUI.getAppName());
+            _asyncWorker.Progress.ProgressText = "Reading message destinations...";
 
             ExcelApi.Application excelApp = xMobileUI.getExcelApplication();
 
@@ -165,21 +165,21 @@ namespace Fenvirel.xlMessenger.UI.Messaging
             
             // The worker takes its inputs in a fixed order: worker, application, request, list
             // view. asyncWorker_DoWork reads them back by index in that same order.
-            object[] args = { _asyncWorkder, excelApp, request, lvDests };
+            object[] args = { _asyncWorker, excelApp, request, lvDests };
 
-            _asyncWorkder.RunWorkerAsync(args);
+            _asyncWorker.RunWorkerAsync(args);
             // ShowDialog blocks here until asyncWorker_RunCompleted closes the dialog. The checks
             // below therefore see the finished state.
-            _asyncWorkder.Progress.ShowDialog();
+            _asyncWorker.Progress.ShowDialog();
 
             // Exceptions from the worker thread are stored with setError. They are re-raised here
             // on the calling thread.
-            if (_asyncWorkder.Error)
+            if (_asyncWorker.Error)
             {
-                throw new Exception(_asyncWorkder.ErrorMsg);
+                throw new Exception(_asyncWorker.ErrorMsg);
             }
 
-            return _asyncWorkder.Cancelled;
+            return _asyncWorker.Cancelled;
         }
 
         private void asyncWorker_DoWork(object sender, System.ComponentModel.DoWorkEventArgs e)
@@ -265,7 +265,7 @@ namespace Fenvirel.xlMessenger.UI.Messaging
 
                 bool isLast = false;
 
-                // An excluded row is skipped. If its exclusion ends with _ROWS_LIMIT_CHART, every
+                // An excluded row is skipped. If its exclusion ends with _ROWS_LIMIT_CHAR, every
                 // later row is dropped, so the loop stops instead of continuing.
                 if (rowExluded(row, out isLast))
                 {
@@ -372,8 +372,8 @@ namespace Fenvirel.xlMessenger.UI.Messaging
                         if (rowNumber >= Convert.ToInt32(exlusion[0]))
                         {
                             // The second element only decides whether reading stops after this
-                            // point. It is compared against _ROWS_LIMIT_CHART.
-                            isLast = exlusion[1] == _ROWS_LIMIT_CHART;
+                            // point. It is compared against _ROWS_LIMIT_CHAR.
+                            isLast = exlusion[1] == _ROWS_LIMIT_CHAR;
                             return true;
                         }
                     }
@@ -625,6 +625,6 @@ namespace Fenvirel.xlMessenger.UI.Messaging
             return sheet.UsedRange.SpecialCells(NetOffice.ExcelApi.Enums.XlCellType.xlCellTypeLastCell, Type.Missing).Row;
         }
 
-        private static string _ROWS_LIMIT_CHART = "$";
+        private static string _ROWS_LIMIT_CHAR = "$";
     }
 }
