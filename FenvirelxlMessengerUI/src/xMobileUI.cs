@@ -27,8 +27,6 @@ namespace Fenvirel.xlMessenger.UI
         private static NetOffice.ExcelApi.Application _excelApp;
         private List<string> sheetCols;
         private Authentication _auth;
-
-        private const int __TLS12_PROTOCOL__ = 3072;
         #endregion
 
         #region CONSTANTS
@@ -62,7 +60,6 @@ namespace Fenvirel.xlMessenger.UI
         #region APP DATA DIRECTORY
         internal static string getAppDataDirectory()
         {
-            Assembly asm = Assembly.GetExecutingAssembly();
             return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location);
         }
         #endregion
@@ -212,7 +209,7 @@ namespace Fenvirel.xlMessenger.UI
                 ScheduledMessageRequest scheduleReq = new ScheduledMessageRequest(Global.AuthProfile);
                 MessageCategory category = MessageCategory.MC_SMS;
 
-                if (dtFrom.HasValue && dtFrom.HasValue && dtTo.HasValue && dtTo.HasValue)
+                if (dtFrom.HasValue && dtTo.HasValue)
                     args[1] = scheduleReq.loadMessages(category, dtFrom.Value, dtTo.Value);
                 else
                     args[1] = scheduleReq.loadMessages(category);
